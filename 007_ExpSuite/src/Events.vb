@@ -47,10 +47,12 @@ Module Events
         frmMain.SetResultList("Plot Results;Show Results;Close All Figures;Set Tracker Offset;" _
         & "Test warning tone for 'out of reference'")
 
-        ' Indices 0..8. Other code reads these constants by number: 0 Dur_P, 4 Rep_Gap, 5 feedback
-        ' offset, 6 post-stimulus check and 7 minimum onset interval. Reordering the entries
-        ' breaks those reads.
-        ReDim gconstExp(8)
+        ' Indices 0..12; this experiment defines 0..8, and 9..12, which EventsSettings and Result
+        ' read, stay disabled. Other code reads these constants by number: 0 Dur_P, 4 Rep_Gap, 5
+        ' feedback offset, 6 post-stimulus check and 7 minimum onset interval. Reordering the
+        ' entries breaks those reads.
+        ReDim gconstExp(12)
+        For lChan = 9 To 12 : gconstExp(lChan).Flags = VariableFlags.vfDisabled : Next
         lChan = 0
         gconstExp(lChan).szName = "Dur_P"
         gconstExp(lChan).szUnit = "ms"
@@ -150,7 +152,7 @@ Module Events
         gvarExp(lChan).szName = "Level_T"
         gvarExp(lChan).szDefault = "-30"
         gvarExp(lChan).szUnit = "dB FS"
-        gvarExp(lChan).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMax
+        gvarExp(lChan).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMax Or VariableFlags.vfNegative
         gvarExp(lChan).dMax = 0
         lChan = 4
         gvarExp(lChan).szName = "Dur_T"
@@ -177,7 +179,7 @@ Module Events
         gvarExp(lChan).szName = "Level_P"
         gvarExp(lChan).szDefault = "-30"
         gvarExp(lChan).szUnit = "dB FS"
-        gvarExp(lChan).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMax
+        gvarExp(lChan).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMax Or VariableFlags.vfNegative
         gvarExp(lChan).dMax = 0
         lChan = 10
         gvarExp(lChan).szName = "Gap_T_P"
@@ -206,7 +208,7 @@ Module Events
         frmSettings.SetOnOutputDeviceChangeCallback(AddressOf EventsSettings.OnOutputDeviceChange)
     End Sub
 
-    Function PlayAcousticFeedback(ByVal szFileName As String) As String
+    Function PlayAcousticFeedback(ByVal szFileName As String, Optional ByVal lVolume As Integer = 0) As String
         Dim lTO As Integer, szReturn As String
         Dim dAmp As Double
         If Not IO.File.Exists(AppResourcesDirectory & "\" & szFileName) Then
