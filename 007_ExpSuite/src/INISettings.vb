@@ -113,7 +113,7 @@ Module INISettings
     Public Function WriteItemListFile(ByVal szFile As String) As String
         Dim lChan As Integer
         Try
-            Using sw As New IO.StreamWriter(szFile, False, Text.Encoding.UTF8)
+            Using sw As New IO.StreamWriter(szFile, False, New Text.UTF8Encoding(False))
                 sw.WriteLine(ITEMLIST_HEADER)
                 sw.WriteLine("ExpType=" & TStr(glExpType))
                 sw.WriteLine("StimOutput=" & TStr(gStimOutput))
