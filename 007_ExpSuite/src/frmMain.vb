@@ -74,6 +74,7 @@ Friend Class frmMain
                 Exit Sub
             End If
             gszCurrentDir = IO.Path.GetDirectoryName(dlg.FileName)
+            ItemList.SetOptimalColWidth()
             SetStatus("Item list opened: " & dlg.FileName)
         End Using
     End Sub
