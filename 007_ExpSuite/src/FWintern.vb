@@ -69,7 +69,7 @@ Module FWintern
     Public gblnConnectRight As Boolean
 
     ''' <summary>Folder of the files that ship with the program (the feedback tone).</summary>
-    Public AppResourcesDirectory As String = Application.StartupPath & "\Resources"
+    Public AppResourcesDirectory As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Resources")
 
 End Module
 

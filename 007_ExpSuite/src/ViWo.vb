@@ -33,9 +33,6 @@ Module ViWo
         End Try
         gviwoparParameters = lstPar.ToArray()
         gblnViWoLoaded = True
-        For Each par As VIWOPARAMETER In gviwoparParameters
-            SendParameter(par)
-        Next
         Return ""
     End Function
 
