@@ -1,0 +1,142 @@
+''' <summary>The experiment run (frmExp, Tracker, ViWo, HeadPointer, HandPointer), with the tracker's
+''' stand-in reading tracker.txt and the virtual environment's stand-in logging to viwo.log.</summary>
+Public Class TestExperiment
+
+    Private ReadOnly Property Main As frmMain
+        Get
+            Return ExpSuite.My.MyProject.Forms.frmMain
+        End Get
+    End Property
+
+    Private ReadOnly Property Exp As frmExp
+        Get
+            Return ExpSuite.My.MyProject.Forms.frmExp
+        End Get
+    End Property
+
+    Private Shared ReadOnly szDir As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ''' <summary>Writes the angles of sensor 0 (head) and 1 (hand) into the tracker's file;
+    ''' Nothing leaves a sensor out.</summary>
+    Private Sub SetTracker(ByVal szHead As String, Optional ByVal szHand As String = "0 0")
+        IO.File.WriteAllText(IO.Path.Combine(szDir, "tracker.txt"), If(szHead Is Nothing, "", "0 " & szHead & vbLf) & If(szHand Is Nothing, "", "1 " & szHand & vbLf))
+    End Sub
+
+    Private Sub PressKey(ByVal key As Keys)
+        GetType(Form).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Exp, {New KeyEventArgs(key)})
+    End Sub
+
+    ''' <summary>A subject: presses F3 at the start and next screens, looks at the reference (0/0) and
+    ''' presses F3 there, then turns the head to the next of szAnswers and presses F3.</summary>
+    Private Function Subject(ByVal szAnswers As Queue(Of String)) As Timer
+        Dim tmr As New Timer With {.Interval = 30, .Enabled = True}
+        AddHandler tmr.Tick, Sub()
+                                 If Not Exp.Visible Then Exit Sub
+                                 Select Case Exp.lblRequest.Text
+                                     Case "Reference position"
+                                         SetTracker("0 0")
+                                     Case "Waiting for the response..."
+                                         If szAnswers.Count = 0 Then Exit Sub
+                                         SetTracker(szAnswers.Peek() & " 0")
+                                 End Select
+                                 PressKey(Keys.F3)
+                                 If Exp.lblRequest.Text = "Show Feedback" AndAlso szAnswers.Count > 0 Then szAnswers.Dequeue()
+                             End Sub
+        Return tmr
+    End Function
+
+    ''' <summary>Connected, with a two-item list without precursor.</summary>
+    Private Sub Ready()
+        FreshExperiment()
+        DataDirectory.Path(0) = IO.Path.Combine(IO.Path.GetTempPath(), "exp" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(DataDirectory.Path(0))
+        gvarExp(1).varValue = {"-10", "10"}
+        gvarExp(2).varValue = {"0"}
+        gvarExp(7).varValue = {"-1000"}
+        gvarExp(11).varValue = {"1"}
+        glPreStimBreak = 10
+        ExpSuite.Events.OnCreateItemList()
+        ExpSuite.Events.OnCreateAllStimuli()
+        SetTracker("0 0")
+        Main.mnuConnect.PerformClick()
+        IO.File.Delete(IO.Path.Combine(szDir, "viwo.log"))
+    End Sub
+
+    <Fact>
+    Public Sub TheHeadsDirectionIsTheAnswerOfEachItem()
+        Ready()
+        Dim tmr As Timer = Subject(New Queue(Of String)({"30", "-45"}))
+        ItemList.ItemIndex = 0
+        Main.mnuStartExperiment.PerformClick()
+        tmr.Dispose()
+        Assert.Equal("Experiment finished.", Main.lblStatus.Text)
+        Assert.Equal("30", ItemList.Item(0, "Response Azimuth"))
+        Assert.Equal("-45", ItemList.Item(1, "Response Azimuth"))
+        Assert.True(Val(ItemList.Item(1, "Response Time")) > 0)
+        Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(1, ""))
+        Dim szViWo As String = IO.File.ReadAllText(IO.Path.Combine(szDir, "viwo.log"))
+        Assert.Contains("Send /Crosshair/ShowCircle 1", szViWo)
+        Assert.Contains("Send /Target/Show 1", szViWo)
+        Assert.Contains("Send /Target/Mark 1", szViWo)
+        Assert.False(Exp.Visible)
+        Main.mnuDisconnect.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub EscCancelsTheExperiment()
+        Ready()
+        Dim tmr As New Timer With {.Interval = 300, .Enabled = True}
+        AddHandler tmr.Tick, Sub() If Exp.Visible Then PressKey(Keys.Escape)
+        Main.mnuStartExperiment.PerformClick()
+        tmr.Dispose()
+        Assert.Equal("Experiment canceled.", Main.lblStatus.Text)
+        Assert.Equal("", ItemList.Item(0, "Response Azimuth"))
+        Main.mnuDisconnect.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub CheckOrientationWrapsTheAngleAndTestsTheRange()
+        Dim szErr As String = "", sAzi As Double, sEle As Double
+        FreshExperiment()
+        SetTracker("5 0")
+        Assert.Equal(1, HeadPointer.CheckOrientation(szErr, 0, 0))
+        SetTracker("20 0")
+        Assert.Equal(0, HeadPointer.CheckOrientation(szErr, 0, 0))
+        gtsTrackerMin(0).sngA = -175
+        gtsTrackerMax(0).sngA = 175
+        SetTracker("190 0")
+        Assert.Equal(1, HeadPointer.CheckOrientation(szErr, 0, 0))
+        SetTracker("178 0")
+        Assert.Equal(0, HeadPointer.CheckOrientation(szErr, 0, 0))
+        gtsTrackerMin(0).sngA = -10
+        gtsTrackerMax(0).sngA = 10
+        glTrackerMode = 2
+        SetTracker("0 0", "-30 0")
+        Assert.Equal(0, HandPointer.CheckOrientation(szErr, 0, 0))
+        glTrackerMode = 0
+        SetTracker(Nothing)
+        Assert.Equal("Tracker time out", HeadPointer.GetResponse(sAzi, sEle))
+        Assert.Equal(1, HeadPointer.CheckOrientation(szErr, 0, 0))
+        Assert.Equal("CheckOrientation: Tracker time out", szErr)
+    End Sub
+
+    <Fact>
+    Public Sub TheHandPointerAsksTheEnvironmentAndRefusesAMalformedAnswer()
+        Dim szErr As String = "", sAzi As Double, sEle As Double
+        FreshExperiment()
+        ViWo.Open()
+        SetTracker("0 0", "25 -5")
+        HandPointer.OnResponse(0)
+        Assert.Equal("", HandPointer.GetResponse(sAzi, sEle))
+        Assert.Equal({25.0, -5.0}, {sAzi, sEle})
+        ViWo.gszViWoResponse = "garbage"
+        Assert.Equal("Wrong response:garbage", HandPointer.GetResponse(sAzi, sEle))
+        Assert.Equal(1, HandPointer.CheckOrientation(szErr, 0, 0))
+        Assert.Equal("Wrong response from ViWo: garbage", szErr)
+        ViWo.gszViWoResponse = ""
+        gblnCancel = True
+        Assert.Equal("", HandPointer.GetResponse(sAzi, sEle))
+        ViWo.Close()
+    End Sub
+
+End Class
