@@ -1,5 +1,6 @@
 ' Stand-in for MATLAB's automation server (ProgId "Matlab.Application"): hands each command to a
-' persistent GNU Octave process (octave-cli) and returns what Octave printed for it.
+' persistent GNU Octave process (octave-cli) and returns what Octave printed for it; each command
+' is logged to matlab.log in the folder of Stubs.dll.
 '
 ' Octave runs with readline line editing on (although its input is a pipe): readline then calls
 ' Octave's input event hook while Octave waits for the next command, and that hook keeps the fltk
@@ -24,6 +25,7 @@ Public Class MatlabStandIn
     Public Function Execute(ByVal szCmd As String) As String
         Dim szError As String
         SyncLock mobjCommandLock
+            AppendLog("matlab.log", "Execute " & szCmd)
             szError = StartOctave()
             If Len(szError) Then Return "error: " & szError
             Return RunCommand(szCmd)
@@ -94,7 +96,9 @@ Public Class MatlabStandIn
         thrReader.IsBackground = True
         thrReader.Start(mprcOctave.StandardOutput)
         szDir = Replace(Replace(IO.Path.Combine(StubsDirectory(), "matlab"), "\", "/"), "'", "''")
+        ' MATLAB places a legend at 'best'; Octave places it too, but warns that it takes 'northeast'.
         szOut = RunCommand("PS1(''); PS2(''); more off; page_output_immediately(true); " & _
+            "warning('off', 'Octave:legend:unimplemented-location'); " & _
             "if ~isempty(getenv('DISPLAY')), graphics_toolkit('fltk'); end; addpath('" & szDir & "');")
         If InStr(LCase(szOut), "error") > 0 Then Return "GNU Octave could not be set up: " & szOut
         Return ""

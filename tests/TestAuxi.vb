@@ -10,7 +10,21 @@ Module TestAuxi
         glExpType = 0
         gStimOutput = STIM.GENMODE.genAcoustical
         gblnCancel = False
+        For lSensor As Integer = 0 To 1
+            gtsTrackerOffset(lSensor) = Nothing
+            Tracker.SetOffset(lSensor, 0, 0, 0, 0, 0, 0)
+        Next
         Application.DoEvents()
+    End Sub
+
+    ''' <summary>Writes the angles of sensor 0 (head) and 1 (hand) into the tracker's file;
+    ''' Nothing leaves a sensor out.</summary>
+    Public Sub SetTracker(ByVal szHead As String, Optional ByVal szHand As String = "0 0")
+        IO.File.WriteAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "tracker.txt"), If(szHead Is Nothing, "", "0 " & szHead & vbLf) & If(szHand Is Nothing, "", "1 " & szHand & vbLf))
+    End Sub
+
+    Public Sub PressKey(ByVal key As Keys)
+        GetType(Form).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(ExpSuite.My.MyProject.Forms.frmExp, {New KeyEventArgs(key)})
     End Sub
 
     ''' <summary>Runs act; each message box shown meanwhile is answered with szAnswer (or OK) and its

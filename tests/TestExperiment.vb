@@ -14,18 +14,6 @@ Public Class TestExperiment
         End Get
     End Property
 
-    Private Shared ReadOnly szDir As String = AppDomain.CurrentDomain.BaseDirectory
-
-    ''' <summary>Writes the angles of sensor 0 (head) and 1 (hand) into the tracker's file;
-    ''' Nothing leaves a sensor out.</summary>
-    Private Sub SetTracker(ByVal szHead As String, Optional ByVal szHand As String = "0 0")
-        IO.File.WriteAllText(IO.Path.Combine(szDir, "tracker.txt"), If(szHead Is Nothing, "", "0 " & szHead & vbLf) & If(szHand Is Nothing, "", "1 " & szHand & vbLf))
-    End Sub
-
-    Private Sub PressKey(ByVal key As Keys)
-        GetType(Form).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Exp, {New KeyEventArgs(key)})
-    End Sub
-
     ''' <summary>A subject: presses F3 at the start and next screens, looks at the reference (0/0) and
     ''' presses F3 there, then turns the head to the next of szAnswers and presses F3.</summary>
     Private Function Subject(ByVal szAnswers As Queue(Of String)) As Timer
@@ -59,7 +47,7 @@ Public Class TestExperiment
         ExpSuite.Events.OnCreateAllStimuli()
         SetTracker("0 0")
         Main.mnuConnect.PerformClick()
-        IO.File.Delete(IO.Path.Combine(szDir, "viwo.log"))
+        IO.File.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "viwo.log"))
     End Sub
 
     <Fact>
@@ -74,7 +62,7 @@ Public Class TestExperiment
         Assert.Equal("-45", ItemList.Item(1, "Response Azimuth"))
         Assert.True(Val(ItemList.Item(1, "Response Time")) > 0)
         Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(1, ""))
-        Dim szViWo As String = IO.File.ReadAllText(IO.Path.Combine(szDir, "viwo.log"))
+        Dim szViWo As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "viwo.log"))
         Assert.Contains("Send /Crosshair/ShowCircle 1", szViWo)
         Assert.Contains("Send /Target/Show 1", szViWo)
         Assert.Contains("Send /Target/Mark 1", szViWo)

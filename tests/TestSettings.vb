@@ -57,7 +57,7 @@ Public Class TestSettings
 
     <Fact>
     Public Sub AValueAgainstItsFlagsIsNamedAndNothingChanges()
-        Dim lstBoxes As List(Of String)
+        Dim lstBoxes As List(Of String) = Nothing
         FreshExperiment()
         WhenShown(Settings, Sub()
                                 Settings.dgvVariables.Rows(3).Cells(1).Value = "-30;3"

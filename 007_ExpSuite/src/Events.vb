@@ -44,8 +44,9 @@ Module Events
 
         ItemList.AddCol("Description", clsItemList.ItemListFlags.ifString, "", 0, 0)
 
-        frmMain.SetResultList("Plot Results;Show Results;Close All Figures;Set Tracker Offset;" _
-        & "Test warning tone for 'out of reference'")
+        ' Entry i runs Result.Execute(i): the list that EventsSettings.OnSet sets for type 0.
+        frmMain.SetResultList("Plot Trading Ratio (Constant ITD);Plot Trading Ratio (Constant ILD);Plot Response Azimuths;Close All Figures;Set Tracker Offsets;" _
+        & "Tracker Test;Test warning tone for 'out of reference';Show RMS Error;Show Bias;Plot Bias")
 
         ' Indices 0..12; this experiment defines 0..8, and 9..12, which EventsSettings and Result
         ' read, stay disabled. Other code reads these constants by number: 0 Dur_P, 4 Rep_Gap, 5

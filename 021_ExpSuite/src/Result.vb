@@ -833,7 +833,7 @@ done:
       For i = 0 To .ItemCount - 1
 
         ' Results are grouped by exact ILD value.
-        Item.ILD = Val(.Item(i, "ILD"))
+        Item.ILD = Val(.Item(i, "ILD_T"))
 
         If .Item(i, "RESPONSE AZIMUTH") <> "" Then
 
@@ -1143,7 +1143,7 @@ done:
           End If
           For lIndex = 0 To .ItemCount - 1
             ' Text comparison, so only cells holding exactly "0" are skipped.
-            If bDisregardZeroITDILD = True And (.Item(lIndex, "ITD") = "0" Or .Item(lIndex, "ILD") = "0") Then Continue For
+            If bDisregardZeroITDILD = True And (.Item(lIndex, "ITD_T") = "0" Or .Item(lIndex, "ILD_T") = "0") Then Continue For
             If .ItemStatus(lIndex, "") = clsItemList.Status.FinishedOK And .Item(lIndex, "RESPONSE AZIMUTH") <> "" And .Item(lIndex, "TARGET AZIMUTH") <> "" Then
               dblRMSITD += Math.Pow((Val(.Item(lIndex, "RESPONSE AZIMUTH")) - Val(.Item(lIndex, "TARGET AZIMUTH"))), 2)
               lNr += 1
@@ -1254,10 +1254,10 @@ done:
                   ' step, so both lists pair up by position.
                   If sResponseAzi = Nothing Then
                     sResponseAzi = .Item(i, "RESPONSE AZIMUTH")
-                    sTargetAzi = .Item(i, "TARGET AZIMUTH")
+                    sTargetAzi = Proc.TStr(Val(.Item(i, "TARGET AZIMUTH")))
                   Else
                     sResponseAzi = sResponseAzi & "," & .Item(i, "RESPONSE AZIMUTH")
-                    sTargetAzi = sTargetAzi & "," & .Item(i, "TARGET AZIMUTH")
+                    sTargetAzi = sTargetAzi & "," & Proc.TStr(Val(.Item(i, "TARGET AZIMUTH")))
                   End If
                 End If
               End If
@@ -1339,13 +1339,13 @@ done:
               If Not ssITD Is Nothing Then
                 For l = 0 To UBound(ssITD)
                   ' Groups are formed by exact ITD text, not by numeric value.
-                  If .Item(t, "ITD") = ssITD(l) Then
+                  If .Item(t, "ITD_T") = ssITD(l) Then
                     If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                      ' Acoustic output uses the measured ACTUAL ILD; other output uses the
-                      ' nominal ILD.
-                      ssILD(l) = ssILD(l) & ";" & .Item(t, "ACTUAL ILD")
+                      ' Acoustic output uses the actual ILD, other output the nominal ILD; this
+                      ' experiment presents the target's ILD as it is, ILD_T.
+                      ssILD(l) = ssILD(l) & ";" & .Item(t, "ILD_T")
                     Else
-                      ssILD(l) = ssILD(l) & ";" & .Item(t, "ILD")
+                      ssILD(l) = ssILD(l) & ";" & .Item(t, "ILD_T")
                     End If
                     ssAzi(l) = ssAzi(l) & ";" & .Item(t, "RESPONSE AZIMUTH")
                     bAdded = True
@@ -1369,11 +1369,11 @@ done:
                   ReDim Preserve ssITDTargetAzi(UBound(ssITDTargetAzi) + 1)
                   ReDim Preserve ssILDTargetAzi(UBound(ssILDTargetAzi) + 1)
                 End If
-                ssITD(UBound(ssITD)) = .Item(t, "ITD")
+                ssITD(UBound(ssITD)) = .Item(t, "ITD_T")
                 If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                  ssILD(UBound(ssILD)) = .Item(t, "ACTUAL ILD")
+                  ssILD(UBound(ssILD)) = .Item(t, "ILD_T")
                 Else
-                  ssILD(UBound(ssILD)) = .Item(t, "ILD")
+                  ssILD(UBound(ssILD)) = .Item(t, "ILD_T")
                 End If
                 ssAzi(UBound(ssAzi)) = .Item(t, "RESPONSE AZIMUTH")
                 ' Target azimuths are stored only from the first item of each group.
@@ -1382,7 +1382,7 @@ done:
                     ssITDTargetAzi(UBound(ssITDTargetAzi)) = .Item(t, "ITD TARGET AZIMUTH")
                   Case Else
                     If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                      ssITDTargetAzi(UBound(ssITDTargetAzi)) = .Item(t, "TARGET AZIMUTH")
+                      ssITDTargetAzi(UBound(ssITDTargetAzi)) = Proc.TStr(Val(.Item(t, "TARGET AZIMUTH")))
                     Else
                       ' Reached when the first group is created, so electric output with other
                       ' types aborts the whole plot.
@@ -1390,7 +1390,7 @@ done:
                       GoTo done
                     End If
                 End Select
-                ssILDTargetAzi(UBound(ssILDTargetAzi)) = .Item(t, "ILD")
+                ssILDTargetAzi(UBound(ssILDTargetAzi)) = .Item(t, "ILD_T")
               End If
             End If
           End If
@@ -1447,11 +1447,11 @@ done:
                 For l = 0 To UBound(ssILD)
                   ' Mirror of the constant-ITD plot: groups by exact ILD text, and the same
                   ' five-array rule holds.
-                  If .Item(t, "ILD") = ssILD(l) Then
+                  If .Item(t, "ILD_T") = ssILD(l) Then
                     If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                      ssITD(l) = ssITD(l) & ";" & .Item(t, "ACTUAL ITD")
+                      ssITD(l) = ssITD(l) & ";" & .Item(t, "ITD_T")
                     Else
-                      ssITD(l) = ssITD(l) & ";" & .Item(t, "ITD")
+                      ssITD(l) = ssITD(l) & ";" & .Item(t, "ITD_T")
                     End If
                     ssAzi(l) = ssAzi(l) & ";" & .Item(t, "RESPONSE AZIMUTH")
                     bAdded = True
@@ -1473,11 +1473,11 @@ done:
                   ReDim Preserve ssILDTargetAzi(UBound(ssILDTargetAzi) + 1)
                   ReDim Preserve ssITDValue(UBound(ssITDValue) + 1)
                 End If
-                ssILD(UBound(ssILD)) = .Item(t, "ILD")
+                ssILD(UBound(ssILD)) = .Item(t, "ILD_T")
                 If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                  ssITD(UBound(ssITD)) = .Item(t, "ACTUAL ITD")
+                  ssITD(UBound(ssITD)) = .Item(t, "ITD_T")
                 Else
-                  ssITD(UBound(ssITD)) = .Item(t, "ITD")
+                  ssITD(UBound(ssITD)) = .Item(t, "ITD_T")
                 End If
                 ssAzi(UBound(ssAzi)) = .Item(t, "RESPONSE AZIMUTH")
                 Select Case INISettings.glExpType
@@ -1485,7 +1485,7 @@ done:
                     ssILDTargetAzi(UBound(ssILDTargetAzi)) = .Item(t, "ILD TARGET AZIMUTH")
                   Case Else
                     If INISettings.gStimOutput = STIM.GENMODE.genAcoustical Then
-                      ssILDTargetAzi(UBound(ssILDTargetAzi)) = .Item(t, "TARGET AZIMUTH")
+                      ssILDTargetAzi(UBound(ssILDTargetAzi)) = Proc.TStr(Val(.Item(t, "TARGET AZIMUTH")))
                     Else
                       s = "Not implemented for this procedure and electric stimulation!"
                       GoTo done
@@ -1493,7 +1493,7 @@ done:
                 End Select
                 ' ssITDValue keeps the nominal ITD of the first item of each group, even for
                 ' acoustic output.
-                ssITDValue(UBound(ssITDValue)) = .Item(t, "ITD")
+                ssITDValue(UBound(ssITDValue)) = .Item(t, "ITD_T")
               End If
             End If
           End If
