@@ -1,10 +1,27 @@
 ''' <summary>What the tests share: a fresh experiment and the message boxes that the program shows.</summary>
 Module TestAuxi
 
+    Public ReadOnly Property Main As frmMain
+        Get
+            Return ExpSuite.My.MyProject.Forms.frmMain
+        End Get
+    End Property
+
+    Public ReadOnly Property Settings As frmSettings
+        Get
+            Return ExpSuite.My.MyProject.Forms.frmSettings
+        End Get
+    End Property
+
+    Public ReadOnly Property Exp As frmExp
+        Get
+            Return ExpSuite.My.MyProject.Forms.frmExp
+        End Get
+    End Property
+
     ''' <summary>The main window is open and the experiment is as Events.OnLoad defines it.</summary>
     Public Sub FreshExperiment()
-        Dim frm As frmMain = ExpSuite.My.MyProject.Forms.frmMain
-        If Not frm.Visible Then frm.Show()
+        If Not Main.Visible Then Main.Show()
         ExpSuite.Events.OnLoad()
         INISettings.SetDefaults()
         glExpType = 0
@@ -24,7 +41,20 @@ Module TestAuxi
     End Sub
 
     Public Sub PressKey(ByVal key As Keys)
-        GetType(Form).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(ExpSuite.My.MyProject.Forms.frmExp, {New KeyEventArgs(key)})
+        GetType(Form).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Exp, {New KeyEventArgs(key)})
+    End Sub
+
+    ''' <summary>A fresh data directory and a two-item list without precursor: ILD_T -10 and 10.</summary>
+    Public Sub TwoItems()
+        FreshExperiment()
+        DataDirectory.Path(0) = IO.Path.Combine(IO.Path.GetTempPath(), "stim" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(DataDirectory.Path(0))
+        gvarExp(1).varValue = {"-10", "10"}
+        gvarExp(2).varValue = {"500"}
+        gvarExp(5).varValue = {"1"}
+        gvarExp(7).varValue = {"-1000"}
+        gvarExp(11).varValue = {"1"}
+        ExpSuite.Events.OnCreateItemList()
     End Sub
 
     ''' <summary>Runs act; each message box shown meanwhile is answered with szAnswer (or OK) and its

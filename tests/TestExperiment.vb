@@ -2,18 +2,6 @@
 ''' stand-in reading tracker.txt and the virtual environment's stand-in logging to viwo.log.</summary>
 Public Class TestExperiment
 
-    Private ReadOnly Property Main As frmMain
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmMain
-        End Get
-    End Property
-
-    Private ReadOnly Property Exp As frmExp
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmExp
-        End Get
-    End Property
-
     ''' <summary>A subject: presses F3 at the start and next screens, looks at the reference (0/0) and
     ''' presses F3 there, then turns the head to the next of szAnswers and presses F3.</summary>
     Private Function Subject(ByVal szAnswers As Queue(Of String)) As Timer
@@ -33,17 +21,10 @@ Public Class TestExperiment
         Return tmr
     End Function
 
-    ''' <summary>Connected, with a two-item list without precursor.</summary>
+    ''' <summary>Connected, with a two-item list and its stimuli, the head at the reference.</summary>
     Private Sub Ready()
-        FreshExperiment()
-        DataDirectory.Path(0) = IO.Path.Combine(IO.Path.GetTempPath(), "exp" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(DataDirectory.Path(0))
-        gvarExp(1).varValue = {"-10", "10"}
-        gvarExp(2).varValue = {"0"}
-        gvarExp(7).varValue = {"-1000"}
-        gvarExp(11).varValue = {"1"}
+        TwoItems()
         glPreStimBreak = 10
-        ExpSuite.Events.OnCreateItemList()
         ExpSuite.Events.OnCreateAllStimuli()
         SetTracker("0 0")
         Main.mnuConnect.PerformClick()

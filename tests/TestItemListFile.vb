@@ -41,7 +41,7 @@ Public Class TestItemListFile
                              "Column" & vbTab & "Index" & vbTab & "1" & vbTab & "" & vbTab & "0" & vbTab & "0" & vbLf & "0" & vbTab & "1" & vbTab & "extra" & vbLf)
         Assert.Contains("does not fit the 1 columns", ReadItemListFile(szFile))
         Assert.Equal(7, ItemList.ItemCount)
-        Assert.Equal(17, ItemList.ColCount)
+        Assert.Equal(16, ItemList.ColIndex("Description"))
     End Sub
 
 End Class

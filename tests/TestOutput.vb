@@ -1,28 +1,17 @@
 ''' <summary>The output device (its stand-in logs what it gets): connect, stimulate, feedback tone.</summary>
 Public Class TestOutput
 
-    Private ReadOnly Property Main As frmMain
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmMain
-        End Get
-    End Property
-
     Private ReadOnly szLog As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "output.log")
 
     Private Function OutputLog() As String
         Return If(IO.File.Exists(szLog), IO.File.ReadAllText(szLog), "")
     End Function
 
-    ''' <summary>Connected, with a two-item list whose stimuli exist.</summary>
+    ''' <summary>Connected, with a two-item list.</summary>
     Private Sub Connected()
-        FreshExperiment()
-        DataDirectory.Path(0) = IO.Path.Combine(IO.Path.GetTempPath(), "out" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(DataDirectory.Path(0))
-        gvarExp(1).varValue = {"-10", "10"}
-        gvarExp(11).varValue = {"1"}
+        TwoItems()
         glPreStimBreak = 10
         glInterStimBreak = 10
-        ExpSuite.Events.OnCreateItemList()
         Main.mnuConnect.PerformClick()
         IO.File.Delete(szLog)
     End Sub

@@ -2,12 +2,6 @@
 ''' the plots are read from the commands that MATLAB's stand-in logs to matlab.log.</summary>
 Public Class TestResults
 
-    Private ReadOnly Property Main As frmMain
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmMain
-        End Get
-    End Property
-
     Private Shared ReadOnly szDir As String = AppDomain.CurrentDomain.BaseDirectory
 
     Private Function MatlabLog() As String
@@ -116,7 +110,7 @@ Public Class TestResults
         FreshExperiment()
         SetTracker("20 0 0 0 0 5")
         Dim tmr As New Timer With {.Interval = 50, .Enabled = True}
-        AddHandler tmr.Tick, Sub() If ExpSuite.My.MyProject.Forms.frmExp.Visible Then PressKey(Keys.F3)
+        AddHandler tmr.Tick, Sub() If Exp.Visible Then PressKey(Keys.F3)
         Assert.Contains("Offset values changed successfully", CatchMsgBoxes(Sub() Result.Execute(4)).Single())
         Assert.Equal(-20.0, gtsTrackerOffset(0).sngA, 3)
         Assert.Equal(-5.0, gtsTrackerOffset(0).sngZ, 3)

@@ -1,18 +1,6 @@
 ''' <summary>The settings dialog, opened from the main window, with EventsSettings' hooks.</summary>
 Public Class TestSettings
 
-    Private ReadOnly Property Main As frmMain
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmMain
-        End Get
-    End Property
-
-    Private ReadOnly Property Settings As frmSettings
-        Get
-            Return ExpSuite.My.MyProject.Forms.frmSettings
-        End Get
-    End Property
-
     <Fact>
     Public Sub OKAppliesValuesOutputAndDataDirectoryAndRunsOnSet()
         Dim szDir As String = IO.Path.GetTempPath()

@@ -5,7 +5,7 @@ Public Class TestStart
 
     <Fact>
     Public Sub MainWindowShowsTheExperimentOfEventsOnLoad()
-        Dim frm As frmMain = ExpSuite.My.MyProject.Forms.frmMain
+        Dim frm As frmMain = Main
         frm.Show()
         Application.DoEvents()
         Assert.Equal({"Index", "CF_T", "ILD_T", "ITD_T", "Level_T", "Dur_T", "Type_T", "CF_P", "ILD_P", "ITD_P", "Level_P",
@@ -15,11 +15,11 @@ Public Class TestStart
         Assert.True(frm.lstResults.Items.Count >= 5)
         Assert.Equal("200", gconstExp(0).varValue)
         ' the settings callbacks are registered: opening the dialog runs EventsSettings.OnLoad
-        ExpSuite.My.MyProject.Forms.frmSettings.Show()
+        Settings.Show()
         Application.DoEvents()
-        Assert.False(ExpSuite.My.MyProject.Forms.frmSettings.txtCenterFreqL.Visible)
-        Assert.Equal("PhDur not used", ExpSuite.My.MyProject.Forms.frmSettings.lblPhDur.Text)
-        ExpSuite.My.MyProject.Forms.frmSettings.Close()
+        Assert.False(Settings.txtCenterFreqL.Visible)
+        Assert.Equal("PhDur not used", Settings.lblPhDur.Text)
+        Settings.Close()
     End Sub
 
 End Class

@@ -27,19 +27,6 @@ Public Class TestStimuli
         Assert.Equal(7, ItemList.ItemCount)
     End Sub
 
-    ''' <summary>A fresh data directory and a two-item list without precursor: ILD_T -10 and 10.</summary>
-    Private Sub TwoItems()
-        FreshExperiment()
-        DataDirectory.Path(0) = IO.Path.Combine(IO.Path.GetTempPath(), "stim" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(DataDirectory.Path(0))
-        gvarExp(1).varValue = {"-10", "10"}
-        gvarExp(2).varValue = {"500"}
-        gvarExp(5).varValue = {"1"}
-        gvarExp(7).varValue = {"-1000"}
-        gvarExp(11).varValue = {"1"}
-        ExpSuite.Events.OnCreateItemList()
-    End Sub
-
     ''' <summary>RMS level in dB FS of a 16-bit mono WAV file as STIM writes it.</summary>
     Private Function LevelOf(ByVal szFile As String) As Double
         Dim bData() As Byte = IO.File.ReadAllBytes(szFile), dSum As Double, lCount As Integer = (bData.Length - 44) \ 2

@@ -22,12 +22,6 @@ Module Output
         mDevice = Nothing
     End Sub
 
-    Public ReadOnly Property Connected As Boolean
-        Get
-            Return mDevice IsNot Nothing
-        End Get
-    End Property
-
     ''' <summary>Sends a command with its values, for example "/DAC/SetVol/0" and a volume.</summary>
     Public Sub Send(ByVal szCmd As String, ByVal ParamArray varArgs() As Object)
         If mDevice Is Nothing Then Exit Sub
@@ -47,7 +41,7 @@ Module Output
     End Function
 
     ''' <summary>Waits up to lTimeOut ms until the device reports that it is ready, handing on what
-    ''' it answers. lFlags: reserved. Returns "" or an error text.</summary>
+    ''' it answers. Returns "" or an error text.</summary>
     Public Function WaitForReady(ByVal lTimeOut As Integer, ByVal lFlags As Integer) As String
         Dim lStart As Integer = Environment.TickCount, szResponse As String, szArgs() As String
         If mDevice Is Nothing Then Return "Output device not connected."

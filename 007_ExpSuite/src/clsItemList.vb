@@ -53,12 +53,6 @@ Public Class clsItemList
         RefreshGrid()
     End Sub
 
-    Public ReadOnly Property ColCount As Integer
-        Get
-            Return mCols.Count
-        End Get
-    End Property
-
     ''' <summary>Index of the column with that name in any letter case, -1 when absent.</summary>
     Public Function ColIndex(ByVal szName As String) As Integer
         Return mCols.FindIndex(Function(c) String.Compare(c.szName, szName, True) = 0)

@@ -172,6 +172,7 @@ Friend Class frmMain
         If lstResults.SelectedIndex < 0 Then Exit Sub
         BeginCommand()
         Result.Execute(lstResults.SelectedIndex)
+        If frmExp.Visible Then frmExp.Hide()
     End Sub
 
 End Class
