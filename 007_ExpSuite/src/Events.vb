@@ -209,6 +209,7 @@ Module Events
         frmSettings.SetOnOutputDeviceChangeCallback(AddressOf EventsSettings.OnOutputDeviceChange)
     End Sub
 
+    ' lVolume: a volume that Result passes; the amplitudes of the Signal tab set the volume.
     Function PlayAcousticFeedback(ByVal szFileName As String, Optional ByVal lVolume As Integer = 0) As String
         Dim lTO As Integer, szReturn As String
         Dim dAmp As Double
