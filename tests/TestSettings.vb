@@ -30,6 +30,29 @@ Public Class TestSettings
     End Sub
 
     <Fact>
+    Public Sub ElectricalOutputReadsTheParameterFileOfConstant9()
+        Dim szFile As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(szFile, "El,THR,MCL" & vbLf & "1, 100 ,200" & vbLf & "2,110" & vbLf)
+        FreshExperiment()
+        WhenShown(Settings, Sub()
+                                Settings.cmbOutput.SelectedIndex = STIM.GENMODE.genElectricalRIB2
+                                Settings.dgvConstants.Rows(9).Cells(1).Value = szFile
+                                Settings.dgvVariables.Rows(2).Cells(1).Value = "0"
+                                Settings.btnOK.PerformClick()
+                            End Sub)
+        Main.mnuSettings.PerformClick()
+        Assert.Equal("ILD Parameter file imported: " & szFile, Main.lblStatus.Text)
+        Assert.Equal({"100", "200", ""}, {EventsSettings.szCLMParameters(1, 1), EventsSettings.szCLMParameters(1, 2), EventsSettings.szCLMParameters(2, 2)})
+        IO.File.WriteAllText(szFile, "")
+        Assert.Contains("is empty", CatchMsgBoxes(Sub() EventsSettings.OnSet()).Single())
+        WhenShown(Settings, Sub()
+                                Settings.cmbOutput.SelectedIndex = STIM.GENMODE.genAcoustical
+                                Settings.btnOK.PerformClick()
+                            End Sub)
+        Main.mnuSettings.PerformClick()
+    End Sub
+
+    <Fact>
     Public Sub CancelLeavesTheSettingsAsTheyWere()
         FreshExperiment()
         WhenShown(Settings, Sub()
