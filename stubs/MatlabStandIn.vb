@@ -4,9 +4,11 @@
 '
 ' Octave runs with readline line editing on (although its input is a pipe): readline then calls
 ' Octave's input event hook while Octave waits for the next command, and that hook keeps the fltk
-' figure windows drawn and responsive until "close all". Each command is run inside try/eval, so a
-' failing or unfinished command comes back as "error: ..." instead of leaving Octave waiting for
-' more input; printed markers before and after the command tell where its output starts and ends.
+' figure windows drawn and responsive until "close all". With line editing Octave does not end when
+' its input closes, so the Octave process is killed when the program's process exits. Each command
+' is run inside try/eval, so a failing or unfinished command comes back as "error: ..." instead of
+' leaving Octave waiting for more input; printed markers before and after the command tell where
+' its output starts and ends.
 <Runtime.InteropServices.ProgId("Matlab.Application")>
 Public Class MatlabStandIn
 
@@ -19,6 +21,10 @@ Public Class MatlabStandIn
     ''' <summary>One command at a time.</summary>
     Private ReadOnly mobjCommandLock As New Object
     Private mlCommand As Integer
+
+    Public Sub New()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf EndOctave
+    End Sub
 
     ''' <summary>Runs szCmd in Octave (started on first use) and returns everything Octave printed
     ''' for it, stdout and stderr; a failing command gives text containing "error: ...".</summary>
@@ -66,6 +72,14 @@ Public Class MatlabStandIn
             mprcOctave.Dispose()
             mprcOctave = Nothing
         End SyncLock
+    End Sub
+
+    ''' <summary>Kills Octave when the program ends without Quit.</summary>
+    Private Sub EndOctave(ByVal sender As Object, ByVal e As EventArgs)
+        Try
+            If mprcOctave IsNot Nothing AndAlso Not mprcOctave.HasExited Then mprcOctave.Kill()
+        Catch
+        End Try
     End Sub
 
     ''' <summary>Starts Octave unless it runs already. Returns "" or an error text.</summary>
