@@ -3,13 +3,13 @@ Public Class TestItemListFile
 
     <Fact>
     Public Sub SaveThenOpenGivesBackTheSettingsAndTheItems()
-        Dim szFile As String = IO.Path.GetTempFileName()
+        Dim szFile As String = IO.Path.GetTempFileName(), szDataDir As String = IO.Path.GetTempPath()
         FreshExperiment()
         gvarExp(0).varValue = {"500", "1000"}
         gvarExp(1).varValue = {"-10", "10"}
         gconstExp(2).varValue = "20"
         gfreqParL(0).sSPLOffset = 7
-        DataDirectory.Path(0) = "/data/S01"
+        DataDirectory.Path(0) = szDataDir
         ExpSuite.Events.OnCreateItemList()
         ItemList.Item(2, "Response Azimuth") = "-45.5"
         ItemList.ItemStatus(2, "") = clsItemList.Status.FinishedOK
@@ -26,7 +26,7 @@ Public Class TestItemListFile
         Assert.Equal({"-10", "10"}, gvarExp(1).varValue)
         Assert.Equal("20", gconstExp(2).varValue)
         Assert.Equal(7.0, gfreqParL(0).sSPLOffset)
-        Assert.Equal("/data/S01", DataDirectory.Path(0))
+        Assert.Equal(szDataDir, DataDirectory.Path(0))
     End Sub
 
     <Fact>
