@@ -567,7 +567,7 @@ CreateStimulus_Error:
             sztemp = szLeft
             Console.WriteLine("L " & sztemp)
             If Not STIM.CheckStimulationFile(szLeft) Then
-                szErr = CreateStimulusITD(.ItemIndex, szLeft, 0&, ITDear)
+                szErr = CreateStimulusITD(.ItemIndex, szLeft, 0&, 0)
                 If Len(szErr) Then GoTo CreateStimSequence_Error
             End If
 
@@ -575,7 +575,7 @@ CreateStimulus_Error:
             sztemp = szRight
             Console.WriteLine("R " & sztemp)
             If Not STIM.CheckStimulationFile(szRight) Then
-                szErr = CreateStimulusITD(.ItemIndex, szRight, 0&, ITDear)
+                szErr = CreateStimulusITD(.ItemIndex, szRight, 0&, 1)
                 If Len(szErr) Then GoTo CreateStimSequence_Error
             End If
             ' Only the ITD is read from row lRow; every other field comes from .ItemIndex.
