@@ -223,10 +223,13 @@ Friend Module EventsSettings
                 ' precursor ramp must stay under 200 ms.
                 If gconstExp(4).varValue >= gconstExp(0).varValue / 2 Then sz &= "Constant " & gconstExp(4).szName & " must be smaller than " & gconstExp(0).szName & "/2" & vbCrLf
                 ' Only binaural masking runs the staircase checks. Intenaural discrimination
-                ' disables constants 6 to 9 below. This branch has no empty check for Turnarounds.
+                ' disables constants 6 to 9 below. An empty Turnarounds value yields the empty
+                ' message instead of the count check.
                 If glExpType = EnumTypes.tBinauralMasking Then
                     Measure = Split(gconstExp(9).varValue, ",")
-                    If (UBound(Measure) + 1 < gconstExp(7).varValue) Then
+                    If gconstExp(7).varValue = "" Then
+                        sz &= "Constant " & gconstExp(7).szName & " must not be empty " & vbCrLf
+                    ElseIf (UBound(Measure) + 1 < gconstExp(7).varValue) Then
                         sz &= "The number of step sizes must be the same like the value for Turnarounds! (Settings -> Constants)" & vbCrLf
                     End If
                     ' Turnarounds for calculation cannot exceed Turnarounds. The defaults for
@@ -340,7 +343,7 @@ Friend Module EventsSettings
     ''' <summary>
     ''' Sets sampling rate, names, descriptions, flags, ranges and defaults for the new experiment
     ''' type. Only the fields assigned in a branch are overwritten; everything else keeps what the
-    ''' previous type left. For example, SPHC variables 4 to 6 get names and defaults but keep their
+    ''' previous type left. For example, SPHC variables 4 and 5 get names and defaults but keep their
     ''' previous flags, and variables 8 and 9 in the ITD branch get flags but keep their previous
     ''' names.
     ''' </summary>
@@ -582,6 +585,7 @@ Friend Module EventsSettings
                 With gvarExp(6)
                     .szName = "Signal Start Level"
                     .szDescription = "Sets the signal start level."
+                    .Flags = VariableFlags.vfNumeric
                     .szDefault = "-9"
                     .szUnit = "dB FS"
                 End With
@@ -658,10 +662,10 @@ Friend Module EventsSettings
                     .szName = "Cursor SPHC C-value"
                     .szDescription = "Sets the cursor SPHC C-value."
                     .Flags = VariableFlags.vfNumeric Or VariableFlags.vfMin Or VariableFlags.vfMax
-                    .szDefault = "0;100"
-                    .dMax = 10000
-                    .dMin = 0
-                    .szUnit = "Hz"
+                    .szDefault = "0"
+                    .dMax = 2
+                    .dMin = -1
+                    .szUnit = ""
                 End With
 
                 With gvarExp(17)
@@ -1090,8 +1094,19 @@ Friend Module EventsSettings
                     gvarExp(6).Flags = VariableFlags.vfDisabled
 
                     gvarExp(10).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMin
+                    gvarExp(10).szName = "Signal Duration"
+                    gvarExp(10).szUnit = "ms"
+                    gvarExp(10).szDefault = "30"
+                    gvarExp(10).dMin = 0
                     gvarExp(11).Flags = VariableFlags.vfNumeric
+                    gvarExp(11).szName = "Signal Onset Delay"
+                    gvarExp(11).szUnit = "ms"
+                    gvarExp(11).szDefault = "5"
                     gvarExp(12).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMin
+                    gvarExp(12).szName = "Mask Duration"
+                    gvarExp(12).szUnit = "ms"
+                    gvarExp(12).szDefault = "40"
+                    gvarExp(12).dMin = 0
                 Else
                     gvarExp(1).Flags = VariableFlags.vfNumeric Or VariableFlags.vfNoVariableEdit Or VariableFlags.vfMin Or VariableFlags.vfMax
                     gvarExp(6).Flags = VariableFlags.vfNumeric Or VariableFlags.vfMin Or VariableFlags.vfMax
