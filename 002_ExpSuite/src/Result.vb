@@ -596,9 +596,8 @@ Execute_Renamed:
                             End If
                         End If
 
-                        ' The notice is raised only when both Response and Correct lie outside
-                        ' 0/1. A row with just one bad cell is skipped without it.
-                        If (c.Item(j, "Correct") <> "") And (Not (Val(c.Item(j, "Response")) = 0) And Not (Val(c.Item(j, "Response")) = 1)) And (Not (Val(c.Item(j, "Correct")) = 0) And Not (Val(c.Item(j, "Correct")) = 1)) Then
+                        ' The notice is raised when Response or Correct lies outside 0/1.
+                        If (c.Item(j, "Correct") <> "") And ((Not (Val(c.Item(j, "Response")) = 0) And Not (Val(c.Item(j, "Response")) = 1)) Or (Not (Val(c.Item(j, "Correct")) = 0) And Not (Val(c.Item(j, "Correct")) = 1))) Then
                             blnInvalid = True
                         End If
                     Next j
