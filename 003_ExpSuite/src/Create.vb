@@ -178,12 +178,16 @@ ErrorHandler:
                 If Len(szErr) Then GoTo ErrorHandler
             End If
         End If
+        My.Forms.frmMain.SetOutputStatus(0, 0)
+        My.Forms.frmMain.SetOutputStatus(1, 0)
         CheckSilence = ""
         Exit Function
         ' -------------------------------------------------------
 
 ErrorHandler:
 
+        My.Forms.frmMain.SetOutputStatus(0, 0)
+        My.Forms.frmMain.SetOutputStatus(1, 0)
         CheckSilence = "CheckSilence: " & szErr
     End Function
 
@@ -265,6 +269,7 @@ ErrorHandler:
         sFile = FWintern.DataDirectory.Path(0) & "\" & VB6.Format(CInt(FWintern.ItemList.Item(lRow, "Num")), "0000") & ".txt"
         f = My.Computer.FileSystem.OpenTextFileReader(sFile, System.Text.Encoding.Default)
         szText = f.ReadLine
+        f.Close()
         GetText = szText
     End Function
 
@@ -294,14 +299,20 @@ ErrorHandler:
         Else
             ' The second bound is the last column index: 1 means 2 columns (fixed offset) and 2
             ' means 3 columns (min/max range). A single column is rejected.
-            If UBound(arrszStringData, 2) = 0 Or UBound(arrszStringData, 2) > 3 Then
+            If UBound(arrszStringData, 2) = 0 Or UBound(arrszStringData, 2) > 2 Then
                 szErr = "Could not load Level Variation File: " & vbCrLf & FWintern.ItemList.Item(lRow, "LEVVAR FILE") & vbCrLf & vbCrLf & "Number of columns differs from the file format." & vbCrLf & "The files may either have 2 columns: " & vbCrLf & "Electrode [1-12]  |  Level Variation [+/- cu] " & vbCrLf & "for a fixed peak/notch, or 3 columns:" & vbCrLf & "Electrode [1-12] | min. offset | max. offset" & vbCrLf & "for a randomized offset in that range." & vbCrLf & "(Combinations of 2 and 3 columns in one file are possible)" & vbCrLf & "The file must NOT contain any text."
                 GoTo ErrorHandler
             End If
 
+            For i = LBound(arrszStringData, 1) To UBound(arrszStringData, 1)
+                If Not IsNumeric(arrszStringData(i, 0)) Or Not IsNumeric(arrszStringData(i, 1)) Then
+                    szErr = "Could not load Level Variation File: " & vbCrLf & FWintern.ItemList.Item(lRow, "LEVVAR FILE") & vbCrLf & vbCrLf & "Level Variation File must contain only numeric values!" & vbCrLf & vbCrLf & "The files may either have 2 columns: " & vbCrLf & "Electrode [1-12]  |  Level Variation [+/- cu] " & vbCrLf & "for a fixed peak/notch, or 3 columns:" & vbCrLf & "Electrode [1-12] | min. offset | max. offset" & vbCrLf & "for a randomized offset in that range." & vbCrLf & "(Combinations of 2 and 3 columns in one file are possible)"
+                    GoTo ErrorHandler
+                End If
+            Next i
             Dim sL As String, sML As String, sR As String
-            ' Exchange sort by the numeric value of the electrode column. The numeric check covers
-            ' columns 0 and 1 of row i only.
+            ' Exchange sort by the numeric value of the electrode column. Columns 0 and 1 of every
+            ' row were checked as numeric above.
             If UBound(arrszStringData, 2) = 1 Then
                 'sort rows according to rising first column (electrode no) - that is the loudspeaker no.
                 For i = LBound(arrszStringData, 1) To UBound(arrszStringData, 1) - 1
