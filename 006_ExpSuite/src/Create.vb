@@ -175,7 +175,7 @@ Module Create
             End If
 
             If (Y / System.Math.Round(Y) <> 1) Then
-                CreateStimSequence = "Lower AM Period has to be an integer multiple of the CPP." & vbNewLine
+                CreateStimSequence = CreateStimSequence & "Lower AM Period has to be an integer multiple of the CPP." & vbNewLine
             End If
 
             With ItemList
@@ -208,7 +208,7 @@ Module Create
                 Exit Function
             End If
 
-            If (dblTarAM = dblDisAM) Then
+            If (dblLAC = dblLDC) Then
                 For l = 0 To 3
                     lLeftAmp(l) = lLeftCarrier
                     lRightAmp(l) = lRightCarrier
@@ -301,7 +301,7 @@ Module Create
             szLAmp = "["
             For o = 0 To UBound(lLeftAmp)
                 szLAmp = szLAmp & TStr(lLeftAmp(o))
-                If (o < UBound(iDummy)) Then
+                If (o < UBound(lLeftAmp)) Then
                     szLAmp = szLAmp & ";"
                 End If
             Next o
@@ -310,7 +310,7 @@ Module Create
             szRAmp = "["
             For p = 0 To UBound(lRightAmp)
                 szRAmp = szRAmp & TStr(lRightAmp(p))
-                If (p < UBound(iDummy)) Then
+                If (p < UBound(lRightAmp)) Then
                     szRAmp = szRAmp & ";"
                 End If
             Next p
@@ -319,7 +319,7 @@ Module Create
             szLDisAmp = "["
             For i = 0 To UBound(lLeftDisAmp)
                 szLDisAmp = szLDisAmp & TStr(lLeftDisAmp(i))
-                If (i < UBound(iDummy)) Then
+                If (i < UBound(lLeftDisAmp)) Then
                     szLDisAmp = szLDisAmp & ";"
                 End If
             Next i
@@ -328,7 +328,7 @@ Module Create
             szRDisAmp = "["
             For k = 0 To UBound(lRightDisAmp)
                 szRDisAmp = szRDisAmp & TStr(lRightDisAmp(k))
-                If (k < UBound(iDummy)) Then
+                If (k < UBound(lRightDisAmp)) Then
                     szRDisAmp = szRDisAmp & ";"
                 End If
             Next k
