@@ -48,11 +48,13 @@ Module Create
                 ' reads as 0 through Val and passes.
                 If Val(ItemList.Item(lRow, "Level_P")) > 0 Then
                     szError = "Level P of item " & TStr(lRow + 1) & " exceeding maximum value: " & ItemList.Item(lRow, "Level_P") & " dB FS"
+                    STIM.CloseStimulus()
                     GoTo Error_CreateStimulus
                 End If
 
                 If Val(ItemList.Item(lRow, "Level_T")) > 0 Then
                     szError = "Level T of item " & TStr(lRow + 1) & " exceeding maximum value: " & ItemList.Item(lRow, "Level_T") & " dB FS"
+                    STIM.CloseStimulus()
                     GoTo Error_CreateStimulus
                 End If
 
@@ -68,6 +70,7 @@ Module Create
                 ' case-insensitively for these phrases instead of testing a return code.
                 If InStr(LCase(szError), "error") > 0 Or InStr(LCase(szError), "not be executed") > 0 Then
                     szError = "Matlab cannot proceed:" & vbNewLine & szError
+                    STIM.CloseStimulus()
                     GoTo Error_CreateStimulus
                 Else
                     szError = ""
@@ -75,7 +78,7 @@ Module Create
 
                 'assemble left channel
                 szError = STIM.AssembleStimulus(FWintern.gblnShowStimulus)
-                If Len(szError) Then GoTo Error_CreateStimulus
+                If Len(szError) Then STIM.CloseStimulus() : GoTo Error_CreateStimulus
                 STIM.CloseStimulus()
 
                 'New File for other ear
@@ -91,13 +94,14 @@ Module Create
                 End With
                 If InStr(LCase(szError), "error") > 0 Then
                     szError = "Matlab cannot proceed:" & vbNewLine & szError
+                    STIM.CloseStimulus()
                     GoTo Error_CreateStimulus
                 Else
                     szError = ""
                 End If
                 'assemble right channel
                 szError = STIM.AssembleStimulus(FWintern.gblnShowStimulus)
-                If Len(szError) Then GoTo Error_CreateStimulus
+                If Len(szError) Then STIM.CloseStimulus() : GoTo Error_CreateStimulus
                 STIM.CloseStimulus()
             Else
                 szError = "Stimulation Type not supported."
