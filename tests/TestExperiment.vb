@@ -64,6 +64,22 @@ Public Class TestExperiment
     End Sub
 
     <Fact>
+    Public Sub AWarningToneThatCannotPlayEndsTheExperimentWithItsReason()
+        Ready()
+        gfreqParL(0).sAmp = 5
+        Dim tmr As New Timer With {.Interval = 30, .Enabled = True}
+        AddHandler tmr.Tick, Sub()
+                                 If Not Exp.Visible Then Exit Sub
+                                 SetTracker("20 0")
+                                 PressKey(Keys.F3)
+                             End Sub
+        Dim szMsg As String = CatchMsgBoxes(Sub() Main.mnuStartExperiment.PerformClick()).Single()
+        tmr.Dispose()
+        Assert.Contains("'outsidereference", szMsg)
+        Main.mnuDisconnect.PerformClick()
+    End Sub
+
+    <Fact>
     Public Sub CheckOrientationWrapsTheAngleAndTestsTheRange()
         Dim szErr As String = "", sAzi As Double, sEle As Double
         FreshExperiment()

@@ -634,10 +634,10 @@ ErrLine:
         With ItemList
             For lRow = 0 To .ItemCount - 1
                 Application.DoEvents()
-                ' A pre-stimulus break comes before each item and an inter-stimulus break after
-                ' it. Either break can end the run on cancel.
+                ' OnStimulateSelected waits the pre-stimulus break before each item, and an
+                ' inter-stimulus break follows it. Either break can end the run on cancel.
                 WaitHP(sngWait, 0)
-                If WaitHP(sngWait, glPreStimBreak) Then GoTo CancelLine
+                If WaitHP(sngWait, 0) Then GoTo CancelLine
 
                 szError = OnStimulateSelected(lRow, lTO, szOutputfn0, szOutputfn1)
 
@@ -956,8 +956,9 @@ IterationStart:
                 ' plays only when the feedback offset constant is above 0.
                 lComStatusWaitPar = HeadPointer.CheckOrientation(szError, 0, 0)
 
-                If lComStatusWaitPar = 0 AndAlso Val(gconstExp(5).varValue) > 0 AndAlso PlayAcousticFeedback("outsidereference" & TStr(glSamplingRate) & ".wav") <> "" Then
-                    GoTo ErrLine
+                If lComStatusWaitPar = 0 AndAlso Val(gconstExp(5).varValue) > 0 Then
+                    szError = szError & PlayAcousticFeedback("outsidereference" & TStr(glSamplingRate) & ".wav")
+                    If Len(szError) > 0 Then GoTo ErrLine
                 End If
 
             Loop Until lComStatusWaitPar <> 0 Or gblnCancel
@@ -1043,7 +1044,8 @@ IterationStart:
 
                 If lComStatusWaitPar = 0 Then
 
-                    If PlayAcousticFeedback("outsidereference" & TStr(glSamplingRate) & ".wav") <> "" Then
+                    szError = szError & PlayAcousticFeedback("outsidereference" & TStr(glSamplingRate) & ".wav")
+                    If Len(szError) > 0 Then
                         GoTo ErrLine
 
                         'Indicate that subjects moved during acoustic stimulation
@@ -1083,7 +1085,7 @@ IterationStart:
                     lExpStatus = frmExp.RESP_PREV Or gblnCancel Or lExpStatus = frmExp.RESP_ABORT
                 If gblnCancel Or lExpStatus = frmExp.RESP_ABORT Then GoTo CancelLine
 
-            Loop Until lExpStatus
+            Loop Until lExpStatus <> -1
 
             Dim datEndWaitStartResp As Date = Date.Now
 
