@@ -920,8 +920,8 @@ FinishedProcessingItem:
                                 GoTo ExitWithOutError
                             End If
 
-                            'Send stimulus with i = j -> first target, else reference sound
-                            If i = j Then
+                            'Send stimulus with itd_iRandOrder = j -> first target, else reference sound
+                            If itd_iRandOrder = j Then
                                 strReport = Output.LoadStimulationFile(strFileLeft, strFileRight, 0, 0)
                             Else
                                 strReport = Output.LoadStimulationFile(ftplL, ftplR, 0, 0)
