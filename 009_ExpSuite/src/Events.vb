@@ -482,7 +482,7 @@ Partial Module Events
             ' Lateralization answers come from keys, so the mouse button entries are set to -1
             ' instead of the button codes used by the other types.
             Case 2, 3
-                For l = 0 To UBound(keys) - 1
+                For l = 0 To UBound(keys)
                     keys(l) = -1
                 Next
         End Select
