@@ -79,10 +79,10 @@ Module EventsSettings
         AttSl = CopyArray(gvarExp(13).varValue)
         Spch = CopyArray(gvarExp(14).varValue)
 
-        ' Only types 6, 7 and 8 have their SIPI Rate suffixes checked. An empty result means no
+        ' Only types 6, 7, 8 and 9 have their SIPI Rate suffixes checked. An empty result means no
         ' invalid flag was found. A non-empty result only shows a warning; the values copied above
         ' stay in effect.
-        If glExpType = 6 Or glExpType = 7 Or glExpType = 8 Then
+        If glExpType = 6 Or glExpType = 7 Or glExpType = 8 Or glExpType = 9 Then
             Dim strInvalidFlags As String
             strInvalidFlags = CheckSIPIperiodFlags()
             If Len(strInvalidFlags) > 0 Then
@@ -806,7 +806,7 @@ Module EventsSettings
 
                 gvarExp(9).Flags = CType(589824, VariableFlags) 'Variables 10
                 ' Accepts a letter suffix after the number, as in '20A' or '20S'. OnSet checks
-                ' these suffixes in types 6, 7 and 8 only.
+                ' these suffixes in types 6, 7, 8 and 9 only.
                 gvarExp(9).szDescription = "Sets the SIPI Rate. Use numeric values. The following letters can be appended:" & vbNewLine & _
                 "  A: Every n-th pulse is amplified to double charge of the other single pulses. Example: '20A'" & vbNewLine & _
                 "  S: Every short IPI double pulse is attenuated to be equivalent in charge to the other single pulses. Example: '20S'"
