@@ -169,6 +169,7 @@ Module Create
 
             Else ' unknown stmulation mode
                 Result = "Stimulation Type not supported."
+                GoTo CreateErrorHandler
             End If 'gStimOutput
 
             System.Windows.Forms.Application.DoEvents()
