@@ -301,6 +301,8 @@ Module Events
                     "CC;IC", 0.0, 0.0)
             .AddCol("ITD", clsItemList.ItemListFlags.ifFloat Or _
                     clsItemList.ItemListFlags.ifNonZero, "us", 0.0, 5000.0)
+            .AddCol("FD", clsItemList.ItemListFlags.ifNonZero, _
+                    "10;11;22;33;38;44;50;63;71;75;86;100", 0.0, 0.0)
             .AddCol("Order", clsItemList.ItemListFlags.ifNonZero, "0;1", 0.0, 0.0)
             ' Amplitudes are in current units (cu) from 0 to 127, one column per ear.
             .AddCol("Amp L (T/F)", clsItemList.ItemListFlags.ifInteger3 Or clsItemList.ItemListFlags.ifNonZero, "cu", 0.0, 127.0)
@@ -808,7 +810,7 @@ oops:
 
 				'User interrupt
 				If gblnCancel Then
-					MsgBox("Stimulation canceled", vbCritical)
+					ret = "Stimulation canceled"
 					GoTo oops
 				End If
 
@@ -823,7 +825,7 @@ oops:
 		Exit Sub
 
 oops:
-		MsgBox("Stimulation canceled", vbCritical, "Stimulate All")
+		MsgBox(ret, vbCritical, "Stimulate All")
 		Exit Sub
 
 	End Sub
