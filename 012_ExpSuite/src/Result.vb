@@ -142,7 +142,7 @@ Module Result
         ' Choosing No leaves before any MATLAB call.
         If UBound(List.SelectedItems) > 2 AndAlso _
            MsgBox(TStr(UBound(List.SelectedItems) + 1) & " tables with possible Between-Electrode Delays will be generated! Do you really want to continue?", _
-                  MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, _
+                  MsgBoxStyle.YesNo Or MsgBoxStyle.Question, _
                   "Possible Between-Electrode Delays") = MsgBoxResult.No Then
             Exit Sub
         End If
