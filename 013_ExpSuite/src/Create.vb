@@ -159,7 +159,7 @@ Module Create
 
         End With
 
-        ' Only the success path reaches this, so the early exits leave both outputs marked busy.
+        ' Only the success path reaches this; the early exits reset both outputs at CreateStimulusExit.
         frmMain.SetOutputStatus(0, 0)
         frmMain.SetOutputStatus(1, 0)
         System.Windows.Forms.Application.DoEvents()
@@ -167,6 +167,8 @@ Module Create
         Return ""
 
 CreateStimulusExit:
+        frmMain.SetOutputStatus(0, 0)
+        frmMain.SetOutputStatus(1, 0)
         ' Line breaks become " - " so the message fits on one line.
         Return "CreateStimulus: " & sMsg.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
     End Function
