@@ -227,7 +227,7 @@ Module Create
         Randomize()
         RandNum = New Random()
         Randomize()
-        RandNum2 = New Random()
+        RandNum2 = New Random(RandNum.Next())
         With ItemList
             Select Case glExpType
                 Case ExpType.FreqDisc
