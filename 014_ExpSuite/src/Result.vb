@@ -750,8 +750,8 @@ Private Sub ShowdPrimeScoresPitchSIPI()
                             End With
                         End If
                     End If
-                    If (.Item(i, "Correct") <> "" And Not (Val(.Item(i, "Response")) = 0 Or Val(.Item(i, "Response")) = 1)) And _
-                        Not (Val(.Item(i, "Correct")) = 0 Or Val(.Item(i, "Correct")) = 1) Then blnErrorFormat = True
+                    If (.Item(i, "Correct") <> "" And (Not (Val(.Item(i, "Response")) = 0 Or Val(.Item(i, "Response")) = 1) Or _
+                        Not (Val(.Item(i, "Correct")) = 0 Or Val(.Item(i, "Correct")) = 1))) Then blnErrorFormat = True
                 Next i
                 If j > 0 Then ReDim Preserve lItem(j - 1)
             End If
