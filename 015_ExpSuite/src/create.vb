@@ -309,7 +309,7 @@ EndSub:
         End If
 
         'assemble name
-        CreateStimFileName = szName & "_F0" & TStr(Val(Math.Round(lF0))) & "Harm" & _
+        CreateStimFileName = szName & "_F0" & TStr(Val(Math.Round(lF0, 5))) & "Harm" & _
             szName2 & "Phase" & lPhaseEffect & szPhase & "Amp" & TStr((Math.Round(lAmpRoved, 2))) & "Ear" & lEar
 
     End Function
@@ -391,11 +391,12 @@ EndSub:
         frmMain.SetOutputStatus(lCh, 1)
         szStimPar = STIM.MatlabStimulus("AmbiQ_Stim", lF0, szHarmMult, szExpText, _
             lPhaseEffect, Config.gStimDur, Config.gDampingFactor)
-        If Len(szStimPar) > 0 Then GoTo EndFunc
+        If Len(szStimPar) > 0 Then GoTo CloseStim
 
         szStimPar = STIM.AssembleStimulus(gblnShowStimulus)
-        If Len(szStimPar) > 0 Then GoTo EndFunc
-        frmMain.SetOutputStatus(0, 0)
+        If Len(szStimPar) > 0 Then GoTo CloseStim
+CloseStim:
+        frmMain.SetOutputStatus(lCh, 0)
 
         STIM.CloseStimulus()
 
