@@ -435,7 +435,7 @@ Module Events
 
                 Case 4
                     ' gWavFileR is indexed in step with gWavFile, so it needs at least as many
-                    ' entries. CheckParameters only checks that it is defined.
+                    ' entries. CheckParameters checks that it is defined and long enough.
                     .ItemCount = Config.gWavFile.Length
                     k = 0
 
@@ -1488,7 +1488,7 @@ Error1:
             frmExp.ShowStimScreen(256, 0)
 
             'Use the attenuated file if the level is below the level splitter value
-            If Config.gsLevelSplitter > 0 And sLevel < -Config.gsLevelSplitter Then
+            If Config.gsLevelSplitter > 0 And sLevel < -Config.gsLevelSplitter And (INISettings.glExpType = 0 Or INISettings.glExpType = 2) Then
                 szFileEmpty = szLevelSplit
                 lSplit = 1
             Else
@@ -2247,6 +2247,7 @@ Error1:
             Case "MIDI"
                 If varArgs.Length <> 3 Then
                     MsgBox("MIDI In: 3 parameters expected.")
+                    If varArgs.Length < 3 Then Exit Sub
                 End If
 
                 lch = CInt(varArgs(1))
@@ -2617,7 +2618,7 @@ Error1:
                     GoTo Exit1
                 End If
 
-                If Config.gsNumberInterleaved < 0 Then
+                If Config.gsNumberInterleaved < 1 Then
                     szTmp = "Number of interleaved items must not at least 1!" & vbNewLine & _
                             "(1: No items interleaved)" & vbNewLine & _
                             "(Settings -> Constants -> Number of Interleaved Items)"
@@ -2886,6 +2887,12 @@ Error1:
 
                 If IsNothing(Config.gWavFileR) Then
                     szTmp = "No wav/wave files Right defined!" & vbNewLine & _
+                    "(Settings -> Variables)"
+                    GoTo Exit1
+                End If
+
+                If Config.gWavFileR.Length < Config.gWavFile.Length Then
+                    szTmp = "Fewer wav/wave files Right than Left defined!" & vbNewLine & _
                     "(Settings -> Variables)"
                     GoTo Exit1
                 End If
