@@ -512,7 +512,7 @@ CalcError:
 
         nCM = 0
         If bSelectedItems = False Then
-            For i = 0 To mItemList.ItemCount
+            For i = 0 To mItemList.ItemCount - 1
                 If Len(mItemList.Item(i, "RESPONSE A")) <= 0 Then GoTo DontUseItem
 
                 ' Targets containing a space, such as the 'L ...' form written by
@@ -925,6 +925,7 @@ ResultClean:
         Next
 
         sQE = 0
+        sBias = 0
         If lNrR = 0 Then
             RMSPolarError = 0
 
@@ -932,8 +933,10 @@ ResultClean:
         End If
 
 
-        RMSPolarError = Math.Sqrt(dErr / dNR)
-        sBias = dBias / dNR
+        If dNR > 0 Then
+            RMSPolarError = Math.Sqrt(dErr / dNR)
+            sBias = dBias / dNR
+        End If
         sQE = (1 - (dNR / lNrR)) * 100
     End Function
 
@@ -1530,10 +1533,12 @@ TrajectoryError:
                             szError = Create.GetData(lItem, szA, szE, szHRTF, szSound, stTarg, lStimNr, lTMP)
 
                             If szError = "" Then
-                                FWintern.ItemList.Item(lItem, "TARGET A") = Proc.TStr(Math.Round(dAzi(N, 0), 2))
-                                FWintern.ItemList.Item(lItem, "TARGET E") = Proc.TStr(Math.Round(dEle(N, 0), 2))
+                                If InStr(1, szHRTF, "?") = 0 Then
+                                    FWintern.ItemList.Item(lItem, "TARGET A") = Proc.TStr(Math.Round(dAzi(N, 0), 2))
+                                    FWintern.ItemList.Item(lItem, "TARGET E") = Proc.TStr(Math.Round(dEle(N, 0), 2))
 
-                                N = N + 1
+                                    N = N + 1
+                                End If
                             Else
                                 GoTo ShowPositionError
                             End If
