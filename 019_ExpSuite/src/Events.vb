@@ -15,6 +15,9 @@ Module Events
     ' ===========================================================================================
 
     Private mlMyRow As Int32
+    Private mlCrossTop As Integer = Integer.MinValue
+    Private mlCrossLeft As Integer = Integer.MinValue
+    Private mblnStimuliReady As Boolean
     ''' <summary>
     ''' Column 0 holds wave file names and column 1 trigger values. It is filled from the trigger
     ''' file when the item list is built and read by AddTrigger.
@@ -291,10 +294,14 @@ Module Events
         Else
             frmExp._lblVisu_5.Font = New System.Drawing.Font("Times New Roman", frmExp._lblVisu_5.Font.Size)
         End If
-        ' The offsets are added to the label's current position, not to a fixed base, so every
-        ' call of SetVisuals moves the cross by the offset again.
-        frmExp._lblVisu_5.Top = frmExp._lblVisu_5.Top + CInt(Val(gconstExp(6).varValue))
-        frmExp._lblVisu_5.Left = frmExp._lblVisu_5.Left + CInt(Val(gconstExp(7).varValue))
+        ' The offsets are added to the label's current position, not to a fixed base. The shifted
+        ' position is remembered, so a repeated call leaves an already shifted cross in place.
+        If frmExp._lblVisu_5.Top <> mlCrossTop Or frmExp._lblVisu_5.Left <> mlCrossLeft Then
+            frmExp._lblVisu_5.Top = frmExp._lblVisu_5.Top + CInt(Val(gconstExp(6).varValue))
+            frmExp._lblVisu_5.Left = frmExp._lblVisu_5.Left + CInt(Val(gconstExp(7).varValue))
+            mlCrossTop = frmExp._lblVisu_5.Top
+            mlCrossLeft = frmExp._lblVisu_5.Left
+        End If
     End Sub
 
     Function OnCreateItemList() As Integer
@@ -340,7 +347,7 @@ Module Events
                          "Otherwise the item list will be randomized.", vbOKCancel + MsgBoxStyle.AbortRetryIgnore + _
                          MsgBoxStyle.Question, "Create Item List")
         If lResult = MsgBoxResult.Cancel Then
-            OnCreateItemList = False			' Aborted
+            OnCreateItemList = 1			' Aborted
             Exit Function
         End If
 
@@ -375,6 +382,7 @@ Module Events
         ' ===========================================================================================
         '   Read trigger file if defined (check if it exists)
         ' ===========================================================================================
+        szTriggerArr = Nothing
         If Not gconstExp(8).varValue = "" Then
 
             Dim szTriggerFName As String
@@ -414,9 +422,9 @@ Module Events
             Dim lSTDid As Integer = 0 'counter STD stimuli
             Dim lDEVid As Integer = 0 'counter DEV stimuli
             If lResult = MsgBoxResult.Yes Then
-                ' In the sorted list std and dev1 files are paired by index, so both lists must
-                ' have the same length.
-                If gvarExp(0).varValue.Length <> gvarExp(1).varValue.Length Then
+                ' In the sorted list std and dev files are paired by index, so dev1 must have the
+                ' same length as std, and dev2 (used from 2 deviants on) at least that length.
+                If gvarExp(0).varValue.Length <> gvarExp(1).varValue.Length Or (Val(gconstExp(0).varValue) > 1 And gvarExp(2).varValue.Length < gvarExp(0).varValue.Length) Then
                     szMsg = "Number of Standard files and Deviant files must be equal (Settings → Variables)."
                     GoTo OnCreateItemList_Err
                 End If
@@ -497,9 +505,8 @@ Module Events
                             lCount = 0
                             Randomize()
 
-                            ' The deviant file is picked with the running std index. Each deviant
-                            ' list therefore needs at least as many entries as the std list; the
-                            ' length check above covers only the dev1 list.
+                            ' The deviant file is picked with the running std index; the length
+                            ' check above makes each deviant list long enough.
                             .Item(lNewRegion, "File") = gvarExp(lDev).varValue(lCurrentPosition)	' Set the dev file name
                             szMsg = AddTrigger(lNewRegion)
                             If szMsg <> "" Then	' Return no trigger value defined:
@@ -974,6 +981,10 @@ OnStimulateSelected_Err:
         frmMain.SetStatus("Copy stimulation files to work directory...")
 
         OnCreateAllStimuli()
+        If Not mblnStimuliReady And Not gblnCancel Then
+            szMsg = "Stimulation files could not be copied to the work directory."
+            GoTo OnStartExperiment_Err
+        End If
 
         ' ===========================================================================================
         '   Start experiment
@@ -1168,6 +1179,7 @@ OnStimulateSelected_Err:
                         If Not bAudioTarget Then
                             'Still audio target to check
                             frmExp.GetResponse(lRes, dWaitUntil)
+                            ul = lRes
 
                             Select Case lRes
                                 Case 0
@@ -1181,6 +1193,8 @@ OnStimulateSelected_Err:
                                     System.Windows.Forms.Application.DoEvents()
                                     bAudioTarget = True															' Audio target has been answered
                             End Select
+                        Else
+                            frmExp.GetResponse(ul, dWaitUntil)
                         End If
                         If (swITI.ElapsedMilliseconds Mod 10 = 0) Then
                             System.Windows.Forms.Application.DoEvents()
@@ -1309,7 +1323,7 @@ OnStartExperiment_Err:
 
     ''' <summary>
     ''' Copies only files not yet in the work directory. Errors and cancel are shown in a message
-    ''' box, not returned, so callers continue.
+    ''' box, not returned; the experiment start checks whether all files were copied.
     ''' </summary>
     Public Sub OnCreateAllStimuli()
         ' ===========================================================================================
@@ -1328,6 +1342,7 @@ OnStartExperiment_Err:
             ' ===========================================================================================
             frmMain.SetProgressbar(0)
 
+            mblnStimuliReady = False
             For lIndex = 0 To .ItemCount - 1
                 ' Moves the list selection along with the copy progress.
                 .ItemIndex = lIndex
@@ -1353,6 +1368,7 @@ OnStartExperiment_Err:
                 frmMain.SetProgressbar(CSng((lIndex + 1) / .ItemCount * 100))
             Next lIndex
             frmMain.SetStatus("All stimulus files copied to work directory.")
+            mblnStimuliReady = True
         End With						' ItemList
 OnCreateAllStimuli_Exit:
         Exit Sub
