@@ -45,8 +45,8 @@ Module Create
                 End If
 
                 ' The rove width is gRoveRatio percent of this MCL-minus-THR span.
-                lRangeL = F4FL(glElectrodeL - 1).lMCL - F4FL(glElectrodeR - 1).lTHR
-                lRangeR = F4FR(glElectrodeL - 1).lMCL - F4FR(glElectrodeR - 1).lTHR
+                lRangeL = F4FL(glElectrodeL - 1).lMCL - F4FL(glElectrodeL - 1).lTHR
+                lRangeR = F4FR(glElectrodeR - 1).lMCL - F4FR(glElectrodeR - 1).lTHR
 
                 Randomize()
                 ' Random.Next excludes its upper bound, so the +1 makes the offset range
