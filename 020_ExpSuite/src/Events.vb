@@ -244,7 +244,7 @@ OnErrorExit:
 
 
             .SetOptimalColWidth()
-            OnCreateItemList = glHWEdgeUaud
+            OnCreateItemList = 0
         End With
 
         Exit Function
