@@ -905,7 +905,7 @@ done:
 
         .Item(i, "Mean Response Azimuth") = Proc.TStr(Math.Round(dblMeanResponseAzi, 2))
         For j = 0 To GetUbound(Items(i).ResponseAzi)
-          dblStd += (Math.Pow(Math.Abs(Items(i).ResponseAzi(j)) - Math.Abs(dblMeanResponseAzi), 2))
+          dblStd += (Math.Pow(Items(i).ResponseAzi(j) - dblMeanResponseAzi, 2))
         Next j
 
         ' Divides by the count (j after the loop). Example: responses 10 and 20 give mean 15,
@@ -981,7 +981,7 @@ clean_up:
           bItemFound = False
           lIndex = 0
           If lILDItemCount > 0 Then
-            For lIndex = 0 To UBound(Items)
+            For lIndex = 0 To lILDItemCount - 1
               ' Exact equality groups the azimuths. Exit For leaves lIndex at the match, which the
               ' Else branch uses.
               If Items(lIndex).TargetAzi = tmp.TargetAzi Then bItemFound = True
@@ -1007,7 +1007,7 @@ clean_up:
           'Search for item with the target azimuth
           bItemFound = False
           If lITDItemCount > 0 Then
-            For lIndex = 0 To UBound(ItemsITD)
+            For lIndex = 0 To lITDItemCount - 1
               If ItemsITD(lIndex).TargetAzi = tmpITD.TargetAzi Then bItemFound = True
               If bItemFound Then Exit For
             Next lIndex
@@ -1191,6 +1191,7 @@ done:
 
           'get input values
           mlRange = Val(frmInput(0))
+          frmInput.Dispose()
 
           'loop through the items
           For u = 0 To .ItemCount - 1
