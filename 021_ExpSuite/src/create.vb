@@ -272,7 +272,7 @@ Module Create
                                                     lBand, _
                                                     CInt(Math.Round(INISettings.gfreqParR(lBand - 1).lPhDur / gstRight.sTimeBase)), _
                                                     CInt(1000 * Val(INISettings.gconstExp(1).varValue) / Val(INISettings.gconstExp(0).varValue)), _
-                                                     CInt(Math.Round(Val(INISettings.gconstExp(0).varValue) / gstLeft.sTimeBase)), _
+                                                     CInt(Math.Round(Val(INISettings.gconstExp(0).varValue) / gstRight.sTimeBase)), _
                                                     CInt(Math.Round(INISettings.glOffsetR / gstRight.sTimeBase)), _
                                                     Math.Abs(Math.Min(0, Math.Round(Val(cl.Item(lRow, "ITD")) / gstRight.sTimeBase))), _
                                                     Math.Abs(Math.Min(0, Math.Round(Val(cl.Item(lRow, "ITD")) / gstRight.sTimeBase))), _
@@ -295,6 +295,7 @@ Module Create
             Call STIM.CloseStimulus()
         Else
             szErr = "Stimulation Type not supported."
+            GoTo ErrorHandler
         End If
 
         cl = Nothing
