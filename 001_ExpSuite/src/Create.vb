@@ -353,17 +353,17 @@ CreateStimSequence_Error:
                         Val(.Item(lX, "LUbwFac")), _
                         Val(.Item(lX, "NotchWidFacL")), _
                         Val(.Item(lX, "NotchWidFacU")))
-                        If Len(szErr) Then GoTo CreateStimulus_Error
+                        If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
 
                         Matlab("wavM=stimVec;")
-                        If Len(szErr) Then GoTo CreateStimulus_Error
+                        If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
 
                     ' Restores the frozen masker saved by the 'R' case, so target and reference
                     ' share the same notched noise. A 'T' call works only after an 'R' call in the
                     ' same backend session, with no clear of wavM in between.
                     Case "'T'" 'Testsignal Stimulus gets created every trial from saved masker stimulus variable
                         Matlab("stimVec=wavM;")
-                        If Len(szErr) Then GoTo CreateStimulus_Error
+                        If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
                 End Select
 
                 ' Runs for both types. szType keeps its quotes so it reaches the backend as a
@@ -380,12 +380,12 @@ CreateStimSequence_Error:
                         Val(gconstExp(2).varValue), _
                         szType)
 
-                If Len(szErr) Then GoTo CreateStimulus_Error
+                If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
             End With
 
 
             szErr = AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo CreateStimulus_Error
+            If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
 
             ' Reset progress bar
             frmMain.SetOutputStatus(0, 0)
@@ -518,12 +518,12 @@ CreateStimulus_Error:
                         Val(.Item(lX, "SIGNAL DURATION")), _
                         Val(.Item(lX, "SIGNAL ONSET DELAY")), szType)
                 End Select
-                If Len(szErr) Then GoTo CreateStimulus_Error
+                If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
             End With
 
 
             szErr = AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo CreateStimulus_Error
+            If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
 
             ' Reset progress bar
             frmMain.SetOutputStatus(0, 0)
@@ -647,12 +647,12 @@ CreateStimSequence_Error:
                          Val(gconstExp(0).varValue), _
                          Val(gconstExp(1).varValue))
 
-                If Len(szErr) Then GoTo CreateStimulus_Error 'The error is likely that the frequencies are not compatible
+                If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error 'The error is likely that the frequencies are not compatible
             End With
 
 
             szErr = AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo CreateStimulus_Error
+            If Len(szErr) Then CloseStimulus() : GoTo CreateStimulus_Error
 
             szFile = gstLeft.szStimFile
             CloseStimulus()

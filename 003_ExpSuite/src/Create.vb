@@ -105,6 +105,8 @@ Module Create
 
 ErrorHandler:
 
+        My.Forms.frmMain.SetOutputStatus(0, 0)
+        My.Forms.frmMain.SetOutputStatus(1, 0)
         MsgBox(szErr, MsgBoxStyle.Critical, "Error when creating output file")
         ' The "CreateStimulus: " prefix is what separates an error from a file name in the return
         ' value.

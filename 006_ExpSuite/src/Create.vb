@@ -467,12 +467,16 @@ Module Create
         CreateStimulus = STIM.MatlabStimulus("RhySeg_Stim", gStimType, gSIPIFactor, gSIPIENH, 90, lCh, gBurstPeriod, gRhythmRep, lRhythmNr, gAMDepth, i, lITD, lOrderITD, lTarF0_AM, lDisF0_AM, lTarAmpRoved, lDisAmpRoved, blnAM)
 
         If (Len(CreateStimulus) <> 0) Then
+            frmMain.SetOutputStatus(lCh, 0)
+            STIM.CloseStimulus()
             Exit Function
         End If
 
         CreateStimulus = STIM.AssembleStimulus(gblnShowStimulus)
 
         If (Len(CreateStimulus) <> 0) Then
+            frmMain.SetOutputStatus(lCh, 0)
+            STIM.CloseStimulus()
             Exit Function
         End If
 

@@ -110,9 +110,9 @@ Friend Module Create
         If Len(CreateStimulus) Then Exit Function
         frmMain.SetOutputStatus(0, 1)
         CreateStimulus = MatlabStimulus("PolyRhy_stim", gFrequency, lBPM, gStimDur, lStimRatio, lJitter, lStimCase)
-        If Len(CreateStimulus) Then Exit Function
+        If Len(CreateStimulus) Then frmMain.SetOutputStatus(0, 0) : Call CloseStimulus() : Exit Function
         CreateStimulus = AssembleStimulus(FWintern.gblnShowStimulus)
-        If Len(CreateStimulus) Then Exit Function
+        If Len(CreateStimulus) Then frmMain.SetOutputStatus(0, 0) : Call CloseStimulus() : Exit Function
         frmMain.SetOutputStatus(0, 0)
         Call CloseStimulus()
     End Function

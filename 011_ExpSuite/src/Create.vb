@@ -101,11 +101,13 @@ Module Create
                 ' below it. Such an item is rejected for either channel before MATLAB runs.
                 If CDbl(Val(ItemList.Item(lRow, "Actual Level_P"))) > 0 Then
                     Result = "Actual Level P of item " & TStr(lRow + 1) & " exceeding maximum value: " & ItemList.Item(lRow, "Actual Level_P") & " dB FS"
+                    CloseStimulus()
                     GoTo CreateErrorHandler
                 End If
 
                 If CDbl(Val(ItemList.Item(lRow, "Actual Level_T"))) > 0 Then
                     Result = "Actual Level T of item " & TStr(lRow + 1) & " exceeding maximum value: " & ItemList.Item(lRow, "Actual Level_T") & " dB FS"
+                    CloseStimulus()
                     GoTo CreateErrorHandler
                 End If
 
@@ -132,13 +134,14 @@ Module Create
                 ' case-insensitively.
                 If InStr(LCase(Result), "error") > 0 Or InStr(LCase(Result), "not be executed") > 0 Then
                     Result = "Matlab cannot proceed:" & vbNewLine & Result
+                    CloseStimulus()
                     GoTo CreateErrorHandler
                 End If
 
                 Result = ""
                 ' Assemble stimulus 
                 Result = AssembleStimulus(gblnShowStimulus)
-                If Len(Result) Then GoTo CreateErrorHandler
+                If Len(Result) Then CloseStimulus() : GoTo CreateErrorHandler
 
                 CloseStimulus()
                 '##############################################
@@ -157,13 +160,14 @@ Module Create
                 End With
                 If InStr(LCase(Result), "error") > 0 Then
                     Result = "Matlab cannot proceed:" & vbNewLine & Result
+                    CloseStimulus()
                     GoTo CreateErrorHandler
                 End If
 
                 Result = ""
                 ' Assemble stimulus 
                 Result = AssembleStimulus(gblnShowStimulus)
-                If Len(Result) Then GoTo CreateErrorHandler
+                If Len(Result) Then CloseStimulus() : GoTo CreateErrorHandler
 
                 CloseStimulus()
 

@@ -1355,14 +1355,14 @@ endofsub:
         ' as the error.
         If Len(Stimulus) Then Exit Function
         ' Output status is set to 1 while the stimulus is being built. An error from the MATLAB or
-        ' assembly step below returns before the reset to 0.
+        ' assembly step below resets it too.
         frmMain.SetOutputStatus(lCh, 1)
         ' All stimulus parameters except the amplitudes set above go to the MATLAB function
         ' DualTiming_Stim. blnAM carries the coin flip made in StimSequence.
         Stimulus = STIM.MatlabStimulus("DualTiming_Stim", gszAPP_TITLE, glExpType, gStimType, gStimBuffer, gStimRep, gAMDepth, gSIPIENH, gSIPIDelay, 90, Math.Round(lAcrossElStimDelay, 2), lTarITD, lTarPeriod, lFlPeriod, lFlITD, lFlEl, blnAM)
-        If Len(Stimulus) Then Exit Function
+        If Len(Stimulus) Then frmMain.SetOutputStatus(lCh, 0) : STIM.CloseStimulus() : Exit Function
         Stimulus = STIM.AssembleStimulus(gblnShowStimulus)
-        If Len(Stimulus) Then Exit Function
+        If Len(Stimulus) Then frmMain.SetOutputStatus(lCh, 0) : STIM.CloseStimulus() : Exit Function
         frmMain.SetOutputStatus(lCh, 0)
         ' Closing is the last step and its text is the final return value.
         Stimulus = STIM.CloseStimulus()

@@ -109,11 +109,13 @@ Module Create
                 ' without generating it again.
                 sMsg = Matlab("stimVec = outL;")
                 If Len(sMsg) <> 0 Then
+                    CloseStimulus()
                     GoTo CreateStimulusExit
                 End If
 
                 sMsg = AssembleStimulus(gblnShowStimulus)
                 If Len(sMsg) <> 0 Then
+                    CloseStimulus()
                     GoTo CreateStimulusExit
                 End If
 
@@ -132,11 +134,13 @@ Module Create
 
                 sMsg = Matlab("stimVec = outR;")
                 If Len(sMsg) <> 0 Then
+                    CloseStimulus()
                     GoTo CreateStimulusExit
                 End If
 
                 sMsg = AssembleStimulus(gblnShowStimulus)
                 If Len(sMsg) <> 0 Then
+                    CloseStimulus()
                     GoTo CreateStimulusExit
                 End If
 

@@ -679,8 +679,8 @@ Module Create
         If Len(sMsgbody) Then
             Return sMsgbody
         End If
-        ' The output status is set to 1 before the signal routine and reset to 0 only after
-        ' assembly succeeds. Any error returns with it still at 1.
+        ' The output status is set to 1 before the signal routine and reset to 0 after
+        ' assembly or on an error.
         frmMain.SetOutputStatus(lEar, 1)
         Select Case glExpType
             Case ExpType.FreqDisc
@@ -694,11 +694,15 @@ Module Create
         End Select
 
         If Len(sMsgbody) Then
+            frmMain.SetOutputStatus(lEar, 0)
+            CloseStimulus()
             Return sMsgbody
         End If
         'Stimulus is assembled
         sMsgbody = AssembleStimulus(gblnShowStimulus)
         If Len(sMsgbody) Then
+            frmMain.SetOutputStatus(lEar, 0)
+            CloseStimulus()
             Return sMsgbody
         End If
         frmMain.SetOutputStatus(lEar, 0)

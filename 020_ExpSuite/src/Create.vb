@@ -238,17 +238,21 @@ Module Create
         frmMain.SetOutputStatus(lCh, 1)
         szDummy = STIM.MatlabStimulus("PitchAdaptStim", lStimRep, lRepPeriodTB)
         If Len(szDummy) Then
+            frmMain.SetOutputStatus(lCh, 0)
+            STIM.CloseStimulus()
             CreateStimulus = szDummy
             Exit Function
         End If
 
         szDummy = STIM.AssembleStimulus(gblnShowStimulus)
         If Len(szDummy) Then
+            frmMain.SetOutputStatus(lCh, 0)
+            STIM.CloseStimulus()
             CreateStimulus = szDummy
             Exit Function
         End If
 
-        frmMain.SetOutputStatus(0, 0)
+        frmMain.SetOutputStatus(lCh, 0)
         If lCh = 0 Then
             szStimName = gstLeft.szStimFile
         Else

@@ -198,12 +198,13 @@ Module Create
             ' Any Matlab output containing "error", in any case, is treated as failure.
             If InStr(LCase(szErr), "error") > 0 Then
                 szErr = "Matlab cannot proceed:" & vbNewLine & szErr
+                Call STIM.CloseStimulus()
                 GoTo ErrorHandler
             End If
             szErr = ""
 
             szErr = STIM.AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo ErrorHandler
+            If Len(szErr) Then Call STIM.CloseStimulus() : GoTo ErrorHandler
             Call STIM.CloseStimulus()
 
             ' CHANNEL 1
@@ -220,12 +221,13 @@ Module Create
             cl2 = Nothing
             If InStr(LCase(szErr), "error") > 0 Then
                 szErr = "Matlab cannot proceed:" & vbNewLine & szErr
+                Call STIM.CloseStimulus()
                 GoTo ErrorHandler
             End If
             szErr = ""
 
             szErr = STIM.AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo ErrorHandler
+            If Len(szErr) Then Call STIM.CloseStimulus() : GoTo ErrorHandler
             Call STIM.CloseStimulus()
 
         ElseIf INISettings.gStimOutput = STIM.GENMODE.genElectricalRIB2 Then
@@ -254,12 +256,13 @@ Module Create
                                                      "", -1, 0, 0, "[]", 0, 0, 0)
             If InStr(LCase(szErr), "error") > 0 Then
                 szErr = "Matlab cannot proceed:" & vbNewLine & szErr
+                Call STIM.CloseStimulus()
                 GoTo ErrorHandler
             End If
             szErr = ""
 
             szErr = STIM.AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo ErrorHandler
+            If Len(szErr) Then Call STIM.CloseStimulus() : GoTo ErrorHandler
             Call STIM.CloseStimulus()
 
             ' CHANNEL 1
@@ -286,12 +289,13 @@ Module Create
                                                      "", -1, 0, 0, "[]", 0, 0, 0)
             If InStr(LCase(szErr), "error") > 0 Then
                 szErr = "Matlab cannot proceed:" & vbNewLine & szErr
+                Call STIM.CloseStimulus()
                 GoTo ErrorHandler
             End If
             szErr = ""
 
             szErr = STIM.AssembleStimulus(gblnShowStimulus)
-            If Len(szErr) Then GoTo ErrorHandler
+            If Len(szErr) Then Call STIM.CloseStimulus() : GoTo ErrorHandler
             Call STIM.CloseStimulus()
         Else
             szErr = "Stimulation Type not supported."
