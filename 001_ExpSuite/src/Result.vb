@@ -118,7 +118,7 @@ Module Result
         If l.ItemCount = 0 Then Exit Sub
 
         If MsgBox("Dou you want to (re)fill the columns TargetLevel and randIntZeroToNine with random values? Existing" &
-                  " values will be overwritten!", vbCritical + vbYesNo + vbQuestion, "TargetLevel, randIntZeroToNine") = vbNo Then _
+                  " values will be overwritten!", vbYesNo + vbQuestion, "TargetLevel, randIntZeroToNine") = vbNo Then _
                   Exit Sub
 
         ' Seeds Rnd from the system timer, so each fill gives a different sequence.

@@ -630,7 +630,7 @@ Module Events
                                         "(It is recommended to use a Level " & _
                                         "Splitter value of about 50 dB to cover " & _
                                         "the full range.)", _
-                                        MsgBoxStyle.Critical + MsgBoxStyle.OkCancel + MsgBoxStyle.Question, "On Stimulate Selected")
+                                        MsgBoxStyle.OkCancel + MsgBoxStyle.Question, "On Stimulate Selected")
 
                         If bPopUp = MsgBoxResult.Cancel Then GoTo Exit1
                     End If
@@ -645,7 +645,7 @@ Module Events
                                             "(It is recommended to use a Level " & _
                                             "Splitter value of about 50 dB to cover " & _
                                             "the full range.)", _
-                                            MsgBoxStyle.Critical + MsgBoxStyle.OkCancel + MsgBoxStyle.Question, "On Stimulate Selected")
+                                            MsgBoxStyle.OkCancel + MsgBoxStyle.Question, "On Stimulate Selected")
 
                         If bPopUp = MsgBoxResult.Cancel Then GoTo Exit1
                     End If
