@@ -15,7 +15,6 @@ namespace ExpSuite
     static Timer mTimer;
     public static string GetResponse(ref double sAzi, ref double sEle)
     {
-      string GetResponseRet = default;
       Tracker.TrackerSensor currVal = default;
 
       // In tracker mode 2 the direction comes from tracker sensor 1. In any other mode it comes
@@ -24,8 +23,7 @@ namespace ExpSuite
       {
         if (Microsoft.VisualBasic.Strings.Len(Tracker.GetCurrentValues(-200, 1, ref currVal)) > 0)
         {
-          GetResponseRet = "Tracker time out";
-          return GetResponseRet;
+          return "Tracker time out";
         }
 
         // Negating keeps the result consistent with the virtual-environment branch. C# % keeps the
@@ -45,8 +43,7 @@ namespace ExpSuite
         // tell the two apart.
         if (FWintern.gblnCancel)
         {
-          GetResponseRet = "";
-          return GetResponseRet;
+          return "";
         }
 
         var szAzi = Strings.Split(ViWo.gszViWoResponse, " ");
@@ -59,18 +56,15 @@ namespace ExpSuite
         }
         else
         {
-          GetResponseRet = "Wrong response:" + ViWo.gszViWoResponse;
-          return GetResponseRet;
+          return "Wrong response:" + ViWo.gszViWoResponse;
         }
       }
 
-      GetResponseRet = "";
-      return GetResponseRet;
+      return "";
     }
 
     public static string Prepare(ref string szText)
     {
-      string PrepareRet = default;
       // Only one pointer is active at a time. Hiding the head pointer also clears the response
       // callback, so the callback must be registered after this call.
       HeadPointer.Hide();
@@ -79,18 +73,15 @@ namespace ExpSuite
       SetState(ref szState);
       Show();
       ExpSuite.My.MyProject.Forms.frmExp.SetOnResponseCallback(OnResponse);
-      PrepareRet = "";
-      return PrepareRet;
+      return "";
     }
 
     public static string SetState(ref string szState)
     {
-      string SetStateRet = default;
       int lParameterIndex;
       if (!ViWo.gblnViWoLoaded)
       {
-        SetStateRet = "";
-        return SetStateRet;
+        return "";
       }
 
       // The colour is chosen by looking up a virtual-environment parameter named after the state,
@@ -98,65 +89,55 @@ namespace ExpSuite
       lParameterIndex = ViWo.GetParameterIndex("POINTER: PROJECTION: COLOR " + szState);
       if (lParameterIndex < 0)
       {
-        SetStateRet = "Parameter not found";
-        return SetStateRet;
+        return "Parameter not found";
       }
 
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
-      SetStateRet = "";
-      return SetStateRet;
+      return "";
     }
 
     public static string Show()
     {
-      string ShowRet = default;
       int lParameterIndex;
       if (!ViWo.gblnViWoLoaded)
       {
-        ShowRet = "";
-        return ShowRet;
+        return "";
       }
 
       lParameterIndex = ViWo.GetParameterIndex("POINTER: SHOW");
       if (lParameterIndex < 0)
       {
-        ShowRet = "Parameter not found";
-        return ShowRet;
+        return "Parameter not found";
       }
 
       // Visibility is sent both to the virtual environment and to MIDI so that both stay in step.
       ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(1);
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
-      ShowRet = "";
-      return ShowRet;
+      return "";
     }
 
     public static string Hide()
     {
-      string HideRet = default;
       int lParameterIndex;
       // The callback is cleared before the loaded check, so it is cleared even when the virtual
       // environment is not loaded.
       ExpSuite.My.MyProject.Forms.frmExp.SetOnResponseCallback(null);
       if (!ViWo.gblnViWoLoaded)
       {
-        HideRet = "";
-        return HideRet;
+        return "";
       }
 
       lParameterIndex = ViWo.GetParameterIndex("POINTER: SHOW");
       if (lParameterIndex < 0)
       {
-        HideRet = "Parameter not found";
-        return HideRet;
+        return "Parameter not found";
       }
 
       ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(0);
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
-      HideRet = "";
-      return HideRet;
+      return "";
     }
 
     public static void OnResponse(int lResponse)
@@ -179,7 +160,6 @@ namespace ExpSuite
     /// </summary>
     public static int CheckOrientation(ref string szErr, ref double sAzi, ref double sEle)
     {
-      int CheckOrientationRet = default;
       Tracker.TrackerSensor currVal = default;
       double handA, handE;
       double sMinA, sMaxA;
@@ -188,8 +168,7 @@ namespace ExpSuite
         if (Microsoft.VisualBasic.Strings.Len(Tracker.GetCurrentValues(-200, 1, ref currVal)) > 0)
         {
           szErr = "CheckOrientation: Tracker time out";
-          CheckOrientationRet = 1;
-          return CheckOrientationRet;
+          return 1;
         }
 
         // The angles are measured relative to the reference direction given in sAzi and sEle.
@@ -204,8 +183,7 @@ namespace ExpSuite
         if (FWintern.gblnCancel)
         {
           szErr = "";
-          CheckOrientationRet = 1;
-          return CheckOrientationRet;
+          return 1;
         }
 
         var szAzi = Strings.Split(ViWo.gszViWoResponse, " ");
@@ -217,8 +195,7 @@ namespace ExpSuite
         else
         {
           szErr = "Wrong response from ViWo: " + ViWo.gszViWoResponse;
-          CheckOrientationRet = 1;
-          return CheckOrientationRet;
+          return 1;
         }
       }
 
@@ -291,13 +268,11 @@ namespace ExpSuite
         TimerStop();
         TimerStart(300);
         szErr = "";
-        CheckOrientationRet = 0;
-        return CheckOrientationRet;
+        return 0;
       }
 
       szErr = "";
-      CheckOrientationRet = 1;
-      return CheckOrientationRet;
+      return 1;
     }
 
     /// <summary>

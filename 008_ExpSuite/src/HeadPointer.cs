@@ -13,42 +13,35 @@ namespace ExpSuite
     static Timer mTimer;
     public static string GetResponse(ref double sAzi, ref double sEle)
     {
-      string GetResponseRet = default;
       Tracker.TrackerSensor currVal = default;
       if (Microsoft.VisualBasic.Strings.Len(Tracker.GetCurrentValues(-200, 0, ref currVal)) > 0)
       {
-        GetResponseRet = "Tracker time out";
-        return GetResponseRet;
+        return "Tracker time out";
       }
 
       // Negating and applying % 360 keep the result within (-360, 360) with the sign of the input,
       // which matches HandPointer.GetResponse.
       sAzi = -currVal.sngA % 360d;
       sEle = -currVal.sngE % 360d;
-      GetResponseRet = "";
-      return GetResponseRet;
+      return "";
     }
 
     public static string SetState(ref string szState)
     {
-      string SetStateRet = default;
       int lParameterIndex;
       if (!ViWo.gblnViWoLoaded)
       {
-        SetStateRet = "";
-        return SetStateRet;
+        return "";
       }
 
       lParameterIndex = ViWo.GetParameterIndex("CROSSHAIR: COLOR " + szState);
       if (lParameterIndex < 0)
       {
-        SetStateRet = "Parameter not found";
-        return SetStateRet;
+        return "Parameter not found";
       }
 
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
-      SetStateRet = "";
-      return SetStateRet;
+      return "";
     }
 
     public static void Prepare(ref string szText)
@@ -65,53 +58,45 @@ namespace ExpSuite
 
     public static string Show()
     {
-      string ShowRet = default;
       int lParameterIndex;
       if (!ViWo.gblnViWoLoaded)
       {
-        ShowRet = "";
-        return ShowRet;
+        return "";
       }
 
       // Show and Hide toggle the same parameter, using 1 to show and 0 to hide.
       lParameterIndex = ViWo.GetParameterIndex("CROSSHAIR: SHOW CIRCLE");
       if (lParameterIndex < 0)
       {
-        ShowRet = "Parameter not found";
-        return ShowRet;
+        return "Parameter not found";
       }
 
       ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(1);
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       // The visibility value also goes to MIDI.
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
-      ShowRet = "";
-      return ShowRet;
+      return "";
     }
 
     public static string Hide()
     {
-      string HideRet = default;
       int lParameterIndex;
       ExpSuite.My.MyProject.Forms.frmExp.SetOnResponseCallback(null);
       if (!ViWo.gblnViWoLoaded)
       {
-        HideRet = "";
-        return HideRet;
+        return "";
       }
 
       lParameterIndex = ViWo.GetParameterIndex("CROSSHAIR: SHOW CIRCLE");
       if (lParameterIndex < 0)
       {
-        HideRet = "Parameter not found";
-        return HideRet;
+        return "Parameter not found";
       }
 
       ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(0);
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
-      HideRet = "";
-      return HideRet;
+      return "";
     }
 
     /// <summary>
@@ -130,15 +115,13 @@ namespace ExpSuite
     /// </summary>
     public static int CheckOrientation(ref string szErr, ref double sAzi, ref double sEle)
     {
-      int CheckOrientationRet = default;
       Tracker.TrackerSensor currVal = default;
       double sMinA, sMaxA;
       double handA, handE;
       if (Microsoft.VisualBasic.Strings.Len(Tracker.GetCurrentValues(-200, 0, ref currVal)) > 0)
       {
         szErr = "CheckOrientation: Tracker time out";
-        CheckOrientationRet = 1;
-        return CheckOrientationRet;
+        return 1;
       }
 
       // The angles are measured relative to the reference direction given in sAzi and sEle.
@@ -212,13 +195,11 @@ namespace ExpSuite
         // restarts with each error.
         TimerStop();
         TimerStart(300);
-        CheckOrientationRet = 0;
-        return CheckOrientationRet;
+        return 0;
       }
 
       szErr = "";
-      CheckOrientationRet = 1;
-      return CheckOrientationRet;
+      return 1;
     }
 
     /// <summary>
