@@ -142,8 +142,8 @@ namespace ExpSuite
 
     public static void OnResponse(int lResponse)
     {
-      // Response code 256 is ignored and does not trigger an orientation request.
-      if (lResponse == 256)
+      // The Next response is ignored and does not trigger an orientation request.
+      if (lResponse == frmExp.RESP_NEXT)
       {
         return;
       }

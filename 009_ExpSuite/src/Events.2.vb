@@ -372,8 +372,8 @@ Partial Module Events
                             '--------------
 
                             j = -1
-                            ' DoEvents keeps the form responsive while polling. Only 256, 257, ESC
-                            ' (258) or a cancel end the wait.
+                            ' DoEvents keeps the form responsive while polling. Only Next, Previous, ESC
+                            ' (Abort) or a cancel end the wait.
                             Do
 
                                 ' DoEvents in stimulating routine
@@ -383,7 +383,7 @@ Partial Module Events
                                 '----------------
                                 Call frmExp.GetResponse(j, Date.MinValue)
 
-                            Loop Until j = 256 Or j = 258 Or j = 257 Or FWintern.gblnCancel
+                            Loop Until j = frmExp.RESP_NEXT Or j = frmExp.RESP_ABORT Or j = frmExp.RESP_PREV Or FWintern.gblnCancel
                             frmExp.DisableResponse()
 
                             ' If experiment is canceled -> exit sub
@@ -392,7 +392,7 @@ Partial Module Events
                                 GoTo ExitOnCancel
                             End If
 
-                            If j = 258 Then 'If key ESC was pressed -> leave routine here
+                            If j = frmExp.RESP_ABORT Then 'If key ESC was pressed -> leave routine here
                                 GoTo ExitOnCancel
                             End If
 
@@ -521,7 +521,7 @@ Partial Module Events
                             '----------------
                             Call frmExp.GetResponse(j, Date.MinValue)
 
-                        Loop Until j = 0 Or j = 1 Or j = 258 Or FWintern.gblnCancel
+                        Loop Until j = 0 Or j = 1 Or j = frmExp.RESP_ABORT Or FWintern.gblnCancel
                         frmExp.DisableResponse()
 
                         'If experiment is canceled -> exit sub
@@ -530,7 +530,7 @@ Partial Module Events
                             GoTo ExitOnCancel
                         End If
 
-                        If j = 258 Then 'If key ESC was pressed -> leave routine here
+                        If j = frmExp.RESP_ABORT Then 'If key ESC was pressed -> leave routine here
                             GoTo ExitOnCancel
                         End If
 
@@ -890,7 +890,7 @@ FinishedProcessingItem:
                             '----------------
                             Call frmExp.GetResponse(j, Date.MinValue)
 
-                        Loop Until j = 256 Or j = 258 Or j = 257 Or FWintern.gblnCancel
+                        Loop Until j = frmExp.RESP_NEXT Or j = frmExp.RESP_ABORT Or j = frmExp.RESP_PREV Or FWintern.gblnCancel
                         frmExp.DisableResponse()
 
                         ' If experiment is canceled -> exit sub
@@ -900,7 +900,7 @@ FinishedProcessingItem:
                         End If
 
                         'If key ESC was pressed -> leave routine here
-                        If j = 258 Then
+                        If j = frmExp.RESP_ABORT Then
                             GoTo ExitOnCancel
                         End If
 
@@ -996,7 +996,7 @@ FinishedProcessingItem:
                             '----------------
                             Call frmExp.GetResponse(j, Date.MinValue)
 
-                        Loop Until j = 0 Or j = 1 Or j = 258 Or FWintern.gblnCancel
+                        Loop Until j = 0 Or j = 1 Or j = frmExp.RESP_ABORT Or FWintern.gblnCancel
                         frmExp.DisableResponse()
 
                         ' If experiment is canceled -> exit sub
@@ -1006,7 +1006,7 @@ FinishedProcessingItem:
                         End If
 
                         'If key ESC was pressed -> leave routine here
-                        If j = 258 Then
+                        If j = frmExp.RESP_ABORT Then
                             GoTo ExitOnCancel
                         End If
 
@@ -1166,7 +1166,7 @@ FinishedProcessingItemITD:
                             '----------------
                             Call frmExp.GetResponse(j, Date.MinValue)
 
-                        Loop Until j = 256 Or j = 258 Or j = 257 Or FWintern.gblnCancel
+                        Loop Until j = frmExp.RESP_NEXT Or j = frmExp.RESP_ABORT Or j = frmExp.RESP_PREV Or FWintern.gblnCancel
                         frmExp.DisableResponse()
 
                         ' If experiment is canceled -> exit sub
@@ -1176,7 +1176,7 @@ FinishedProcessingItemITD:
                         End If
 
                         'If key ESC was pressed -> leave routine here
-                        If j = 258 Then
+                        If j = frmExp.RESP_ABORT Then
                             GoTo ExitOnCancel
                         End If
 
@@ -1351,7 +1351,7 @@ FinishedProcessingItemITD:
                             '----------------
                             Call frmExp.GetResponse(iResponse, Date.MinValue)
 
-                        Loop Until (iResponse >= 0 And iResponse < FWintern.glExpAFC(INISettings.glExpType)) Or iResponse = 258 Or FWintern.gblnCancel
+                        Loop Until (iResponse >= 0 And iResponse < FWintern.glExpAFC(INISettings.glExpType)) Or iResponse = frmExp.RESP_ABORT Or FWintern.gblnCancel
 
                         frmExp.DisableResponse()
                         'If experiment is canceled -> exit sub
@@ -1362,7 +1362,7 @@ FinishedProcessingItemITD:
 
                         'If key ESC was pressed -> leave routine here
                         '--------------------------------------------
-                        If iResponse = 258 Then
+                        If iResponse = frmExp.RESP_ABORT Then
                             GoTo ExitOnCancel
                         End If
                         'Wait for OnAftrPresentation for DRA1 and go back to Loop1

@@ -885,13 +885,13 @@ oops:
 
                     ' Wait for subject BOC-Request
                     lR = -1
-                    ' Waits for the subject's start request. The codes 256, 257 and 258 end the
-                    ' wait, and 258 is then treated as a cancel.
+                    ' Waits for the subject's start request. The codes Next, Previous and Abort end the
+                    ' wait, and Abort is then treated as a cancel.
                     Do
                         System.Windows.Forms.Application.DoEvents()
                         frmExp.GetResponse(lR, Date.MinValue)
-                    Loop While lR <> 256 And lR <> 258 And _
-                        lR <> 257 And Not gblnCancel
+                    Loop While lR <> frmExp.RESP_NEXT And lR <> frmExp.RESP_ABORT And _
+                        lR <> frmExp.RESP_PREV And Not gblnCancel
 
                     ' Disable response so that potential space presses before
                     ' start of stimulation are disabled.
@@ -899,7 +899,7 @@ oops:
 
                     ' Exit with canceling if requested
                     If gblnCancel Then GoTo cancelitem
-                    If lR = 258 Then GoTo cancelitem
+                    If lR = frmExp.RESP_ABORT Then GoTo cancelitem
 
                     ' Check whether Gamepad mode is active when needed
                     If Not blnExpReset Then
@@ -1039,18 +1039,18 @@ oops:
                 ' Wait for subject interval response
                 frmExp.EnableResponse(False)
                 lResponseFlags = -1
-                ' Only an index from 0 to glExpAFC - 1 or the cancel code 258 ends this wait. Any
-                ' other code, including the start codes 256 and 257, is ignored here.
+                ' Only an index from 0 to glExpAFC - 1 or the cancel code Abort ends this wait. Any
+                ' other code, including the start codes Next and Previous, is ignored here.
                 Do
                     System.Windows.Forms.Application.DoEvents()
                     frmExp.GetResponse(lResponseFlags, Date.MinValue)
                 Loop While (lResponseFlags < 0 Or lResponseFlags >= glExpAFC(INISettings.glExpType)) And _
-                    lResponseFlags <> 258 And Not gblnCancel
+                    lResponseFlags <> frmExp.RESP_ABORT And Not gblnCancel
                 ' Responses are disabled again at once, so extra presses during feedback are not
                 ' read as the next item's answer.
                 frmExp.DisableResponse()
                 If gblnCancel Then GoTo cancelitem
-                If lResponseFlags = 258 Then GoTo cancelitem
+                If lResponseFlags = frmExp.RESP_ABORT Then GoTo cancelitem
 
                 ' Process responses
                 '------------------

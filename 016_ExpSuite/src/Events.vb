@@ -1127,7 +1127,7 @@ Error1:
                         frmExp.ShowNextScreen("Nächster Ton...", Drawing.Color.Black, False)
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
                         'Go through the complete item checking process again until PD Level is within range!
                         GoTo NextItemExp
@@ -1256,7 +1256,7 @@ Error1:
                         frmExp.ShowNextScreen("Nächster Ton...", Drawing.Color.Black, False)
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
                         'Go through the complete item checking process again until PD Level is within range!
                         GoTo NextItemExp
@@ -1338,7 +1338,7 @@ Error1:
                         frmExp.ShowNextScreen("Nächster Ton...", Drawing.Color.Black, False)
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
                         'Go through the complete item checking process again until PD Level is within range!
                         GoTo NextItemExp
@@ -1390,7 +1390,7 @@ Error1:
                         frmExp.ShowNextScreen("Nächster Ton...", Drawing.Color.Black, False)
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
                         'Go through the complete item checking process again until PD Level is within range!
                         GoTo NextItemExp
@@ -1453,7 +1453,7 @@ Error1:
                         frmExp.ShowNextScreen("Nächster Ton...", Drawing.Color.Black, False)
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1  'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1  'Skip to next item
 
                         'Go through the complete item checking process again until PD Level is within range!
                         GoTo NextItemExp
@@ -1478,13 +1478,13 @@ Error1:
                 'Show Messages in Waiting Loop
                 frmExp.GetResponse(i, Date.MinValue)
 
-            Loop While (i <> 256 And i <> 258 And i <> 257 And Not gblnCancel)
+            Loop While (i <> frmExp.RESP_NEXT And i <> frmExp.RESP_ABORT And i <> frmExp.RESP_PREV And Not gblnCancel)
 
             frmExp.DisableResponse()
             '-----------------------------------------------------
 
             If gblnCancel Then GoTo Exit1
-            If i = 258 Then GoTo Exit1   'Skip to next item
+            If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
             frmExp.ShowStimScreen(256, 0)
 
             'Use the attenuated file if the level is below the level splitter value
@@ -1628,13 +1628,13 @@ Error1:
                         'Show Messages in Waiting Loop
                         frmExp.GetResponse(i, Date.MinValue)
 
-                    Loop While (i <> 0 And i <> 1 And i <> 2 And i <> 258 And Not gblnCancel)
+                    Loop While (i <> 0 And i <> 1 And i <> 2 And i <> frmExp.RESP_ABORT And Not gblnCancel)
                     frmExp.DisableResponse()
 
                     '-----------------------------------------------
 
                     If gblnCancel Then GoTo Exit1
-                    If i = 258 Then GoTo Exit1   'Skip to next item
+                    If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
                     '===================================
 
@@ -1786,7 +1786,7 @@ Error1:
                     End If
 
                     ' Each pass waits for one key. 0 and 1 change the level by Initial Step Size
-                    ' without playing; 2 plays at the current level; 3 or 257 finishes the item.
+                    ' without playing; 2 plays at the current level; 3 or Previous finishes the item.
                     ' The loop ends only through the finish branch.
                     Do
                         frmExp.ShowStimScreen(256, 0)
@@ -1802,12 +1802,12 @@ Error1:
                             'Show Messages in Waiting Loop
                             frmExp.GetResponse(i, Date.MinValue)
 
-                        Loop While (i <> 0 And i <> 1 And i <> 2 And i <> 3 And i <> 257 And i <> 258 And Not gblnCancel)
+                        Loop While (i <> 0 And i <> 1 And i <> 2 And i <> 3 And i <> frmExp.RESP_PREV And i <> frmExp.RESP_ABORT And Not gblnCancel)
 
                         frmExp.DisableResponse()
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
 
                         If i = 0 Then
@@ -1963,7 +1963,7 @@ Error1:
                             End If
 
 
-                        ElseIf i = 257 Or i = 3 Then
+                        ElseIf i = frmExp.RESP_PREV Or i = 3 Then
                             'Finish the item with the current level
 
                             If INISettings.glExpType = 2 Then
@@ -2007,13 +2007,13 @@ Error1:
 
                             frmMain.SetOutputStatus(0, 0)
                             frmMain.SetOutputStatus(1, 0)
-                            ' Response 3 is mapped to 257 so that the loop condition ends the
+                            ' Response 3 is mapped to Previous so that the loop condition ends the
                             ' item.
-                            i = 257  'exit the do-while loop manually
+                            i = frmExp.RESP_PREV  'exit the do-while loop manually
                         End If
 
                         clist.SetOptimalColWidth()
-                    Loop While i <> 257
+                    Loop While i <> frmExp.RESP_PREV
 
 
                 Case 4  'Manual Wav-Stimulation
@@ -2037,12 +2037,12 @@ Error1:
                             'Show Messages in Waiting Loop
                             frmExp.GetResponse(i, Date.MinValue)
 
-                        Loop While (i <> 0 And i <> 1 And i <> 2 And i <> 3 And i <> 257 And i <> 258 And Not gblnCancel)
+                        Loop While (i <> 0 And i <> 1 And i <> 2 And i <> 3 And i <> frmExp.RESP_PREV And i <> frmExp.RESP_ABORT And Not gblnCancel)
 
                         frmExp.DisableResponse()
 
                         If gblnCancel Then GoTo Exit1
-                        If i = 258 Then GoTo Exit1   'Skip to next item
+                        If i = frmExp.RESP_ABORT Then GoTo Exit1   'Skip to next item
 
 
                         ' Same key handling as for types 2 and 3. Both files are always played, so
@@ -2142,7 +2142,7 @@ Error1:
                             End If
 
 
-                        ElseIf i = 257 Or i = 3 Then
+                        ElseIf i = frmExp.RESP_PREV Or i = 3 Then
                             'Finish the item with the current level
                             sLevel = Val(clist.Item(clist.ItemIndex, "AMP [DB FS]"))
 
@@ -2167,11 +2167,11 @@ Error1:
                             frmMain.SetOutputStatus(0, 0)
                             frmMain.SetOutputStatus(1, 0)
 
-                            i = 257
+                            i = frmExp.RESP_PREV
                         End If
 
                         clist.SetOptimalColWidth()
-                    Loop While i <> 257
+                    Loop While i <> frmExp.RESP_PREV
 
 
             End Select

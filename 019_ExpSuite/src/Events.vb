@@ -1028,14 +1028,14 @@ OnStimulateSelected_Err:
 
             frmExp.EnableResponse(False)										' Enable only in experiment
             lRes = -1														' Check correct CMD output
-            ' Waits for 256 or 258 or a cancel. 258 ends the experiment without an error message.
-            Do While lRes <> 256 And lRes <> 258 And Not gblnCancel
+            ' Waits for Next or Abort or a cancel. Abort ends the experiment without an error message.
+            Do While lRes <> frmExp.RESP_NEXT And lRes <> frmExp.RESP_ABORT And Not gblnCancel
                 frmExp.GetResponse(lRes, DateTime.MinValue)					' Wait for space bar
                 System.Windows.Forms.Application.DoEvents()
             Loop
             frmExp.DisableResponse()										' Disable as soon as possible
 
-            If gblnCancel OrElse lRes = 258 Then
+            If gblnCancel OrElse lRes = frmExp.RESP_ABORT Then
                 GoTo OnStartExperiment_Exit
             End If
             frmMain.SetStatus("Experiment started... (avoiding latency-threating status updates from now)")
@@ -1143,7 +1143,7 @@ OnStimulateSelected_Err:
                         Do
                             System.Windows.Forms.Application.DoEvents()
                             frmExp.GetResponse(lRes, dWaitUntil)
-                        Loop While lRes <> 256 And lRes <> 0 And lRes <> 258 And Not gblnCancel And Not AllStoppedPlaying(glOutputPlay)
+                        Loop While lRes <> frmExp.RESP_NEXT And lRes <> 0 And lRes <> frmExp.RESP_ABORT And Not gblnCancel And Not AllStoppedPlaying(glOutputPlay)
                         If lRes = 0 Then
                             .Item(myItemIndex, "RT") = TStr(swExp.Elapsed.TotalMilliseconds)
                             .AppendToItem(myItemIndex, "RESPONSE", False, " ") = "1"			' Must be set at end
@@ -1151,7 +1151,7 @@ OnStimulateSelected_Err:
                             bAudioTarget = True																	' Audio target has been answered
                         End If
                     End If
-                    If gblnCancel Or lRes = 258 Then
+                    If gblnCancel Or lRes = frmExp.RESP_ABORT Then
                         frmMain.SetStatus("Stimulation canceled")
                         GoTo OnStartExperiment_Exit
                     End If
@@ -1203,7 +1203,7 @@ OnStimulateSelected_Err:
                         ' =========================================================================================
                         '   Check end condition
                         ' =========================================================================================
-                        If ul = 258 Then
+                        If ul = frmExp.RESP_ABORT Then
                             gblnCancel = True
                         End If
                     Loop While Not (swITI.ElapsedMilliseconds >= d Or gblnCancel)

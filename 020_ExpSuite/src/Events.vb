@@ -538,7 +538,7 @@ OnErrorExit:
                 frmMain.SetStatus("Waiting for subject...")
 
                 ' This loop waits for the start press. It ends on RP_BT_PRESSED, RP_BT_PREGATED,
-                ' code 257 or cancel.
+                ' Previous or cancel.
                 Do
                     frmExp.EnableResponse(False)
 
@@ -551,7 +551,7 @@ OnErrorExit:
 
                     Loop Until lResponse = HWKeyboard.RhConstants.RP_BT_PRESSED Or _
                         lResponse = HWKeyboard.RhConstants.RP_BT_PREGATED Or _
-                        lResponse = 257 Or _
+                        lResponse = frmExp.RESP_PREV Or _
                          FWintern.gblnCancel
                     frmExp.DisableResponse()
 

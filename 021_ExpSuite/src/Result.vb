@@ -120,7 +120,7 @@ Module Result
     SendTrackerDataToViWo(True)
     HandPointer.Hide()
 
-    ' Nine positions are recorded one response each. gblnCancel or 258 ends the test early, and
+    ' Nine positions are recorded one response each. gblnCancel or Abort ends the test early, and
     ' the positions recorded so far are still shown at done.
     For l = 1 To 9
 
@@ -138,16 +138,16 @@ Module Result
           GoTo exit_err
         End If
 
-        If gblnCancel Or lRet = 258 Then GoTo exit_cancel
+        If gblnCancel Or lRet = frmExp.RESP_ABORT Then GoTo exit_cancel
         sOSD = "Click to record position " & Proc.TStr(l) & "/9" & vbCrLf & "Azi: " & Proc.TStr(Math.Round(sensor.sngA, 1)) & vbCrLf & "Ele: " & Proc.TStr(Math.Round(sensor.sngE, 1))
         OSDText(sOSD)
         ' The values recorded after a click are those read just before GetResponse, so they are at
         ' most one 50 ms wait old.
         frmExp.GetResponse(lRet, Date.MinValue)
         WaitHP(lTime, 50)
-      Loop Until lRet = 256 Or lRet = 258 Or lRet = 257 Or gblnCancel
+      Loop Until lRet = frmExp.RESP_NEXT Or lRet = frmExp.RESP_ABORT Or lRet = frmExp.RESP_PREV Or gblnCancel
 
-      If gblnCancel Or lRet = 258 Then GoTo exit_cancel
+      If gblnCancel Or lRet = frmExp.RESP_ABORT Then GoTo exit_cancel
 
       sPosition &= vbCrLf & "#" & l & ":" & _
        vbCrLf & "  x: " & Proc.TStr(Math.Round(sensor.sngX, 2)) & _
@@ -160,12 +160,12 @@ Module Result
       OSDText(sOSD)
 
       Application.DoEvents()
-      If gblnCancel Or lRet = 258 Then GoTo exit_cancel
+      If gblnCancel Or lRet = frmExp.RESP_ABORT Then GoTo exit_cancel
 
       ' Pause after each recording so the confirmation stays visible. Cancel is checked before and
       ' after the pause.
       WaitHP(lTime, 600)
-      If gblnCancel Or lRet = 258 Then GoTo exit_cancel
+      If gblnCancel Or lRet = frmExp.RESP_ABORT Then GoTo exit_cancel
 
     Next l
 
@@ -316,9 +316,9 @@ exit_err:
       OSDText(sOSD)
       frmExp.GetResponse(lRet, Date.MinValue)
       WaitHP(lTime, 50)
-    Loop Until lRet = 256 Or lRet = 258 Or lRet = 257 Or gblnCancel
+    Loop Until lRet = frmExp.RESP_NEXT Or lRet = frmExp.RESP_ABORT Or lRet = frmExp.RESP_PREV Or gblnCancel
 
-    If gblnCancel Or lRet = 258 Then GoTo exit_cancel
+    If gblnCancel Or lRet = frmExp.RESP_ABORT Then GoTo exit_cancel
 
     'get current tracker position data
     sOut = GetCurrentValues(200, 0, sensor(0))
