@@ -111,7 +111,7 @@ namespace ExpSuite
       }
 
       // Visibility is sent both to the virtual environment and to MIDI so that both stay in step.
-      ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(1);
+      ViWo.gviwoparParameters[lParameterIndex].Value = "1";
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
       return "";
@@ -134,7 +134,7 @@ namespace ExpSuite
         return "Parameter not found";
       }
 
-      ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(0);
+      ViWo.gviwoparParameters[lParameterIndex].Value = "0";
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
       return "";

@@ -71,7 +71,7 @@ namespace ExpSuite
         return "Parameter not found";
       }
 
-      ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(1);
+      ViWo.gviwoparParameters[lParameterIndex].Value = "1";
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       // The visibility value also goes to MIDI.
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
@@ -93,7 +93,7 @@ namespace ExpSuite
         return "Parameter not found";
       }
 
-      ViWo.gviwoparParameters[lParameterIndex].Value = Conversions.ToString(0);
+      ViWo.gviwoparParameters[lParameterIndex].Value = "0";
       ViWo.SendParameter(ViWo.gviwoparParameters[lParameterIndex]);
       ViWo.SendParameterToMIDI(ViWo.gviwoparParameters[lParameterIndex]);
       return "";
