@@ -1169,7 +1169,7 @@ OnStimulateSelected_Err:
                 If glInterStimBreak > 0 Then
                     Dim swITI = New Stopwatch()
                     swITI.Start()								' Measure local time
-                    Dim ul As Integer = 0
+                    Dim lBreakResponse As Integer = 0
                     gblnCancel = False
                     Dim d As Long = swITI.ElapsedMilliseconds + glInterStimBreak
 
@@ -1179,7 +1179,7 @@ OnStimulateSelected_Err:
                         If Not bAudioTarget Then
                             'Still audio target to check
                             frmExp.GetResponse(lRes, dWaitUntil)
-                            ul = lRes
+                            lBreakResponse = lRes
 
                             Select Case lRes
                                 Case 0
@@ -1194,7 +1194,7 @@ OnStimulateSelected_Err:
                                     bAudioTarget = True															' Audio target has been answered
                             End Select
                         Else
-                            frmExp.GetResponse(ul, dWaitUntil)
+                            frmExp.GetResponse(lBreakResponse, dWaitUntil)
                         End If
                         If (swITI.ElapsedMilliseconds Mod 10 = 0) Then
                             System.Windows.Forms.Application.DoEvents()
@@ -1203,7 +1203,7 @@ OnStimulateSelected_Err:
                         ' =========================================================================================
                         '   Check end condition
                         ' =========================================================================================
-                        If ul = frmExp.RESP_ABORT Then
+                        If lBreakResponse = frmExp.RESP_ABORT Then
                             gblnCancel = True
                         End If
                     Loop While Not (swITI.ElapsedMilliseconds >= d Or gblnCancel)
