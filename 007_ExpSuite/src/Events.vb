@@ -636,7 +636,6 @@ ErrLine:
                 Application.DoEvents()
                 ' OnStimulateSelected waits the pre-stimulus break before each item, and an
                 ' inter-stimulus break follows it. Either break can end the run on cancel.
-                WaitHP(sngWait, 0)
                 If WaitHP(sngWait, 0) Then GoTo CancelLine
 
                 szError = OnStimulateSelected(lRow, lTO, szOutputfn0, szOutputfn1)
