@@ -343,9 +343,7 @@ Friend Module EventsSettings
     ''' <summary>
     ''' Sets sampling rate, names, descriptions, flags, ranges and defaults for the new experiment
     ''' type. Only the fields assigned in a branch are overwritten; everything else keeps what the
-    ''' previous type left. For example, SPHC variables 4 and 5 get names and defaults but keep their
-    ''' previous flags, and variables 8 and 9 in the ITD branch get flags but keep their previous
-    ''' names.
+    ''' previous type left.
     ''' </summary>
     Public Sub OnExpTypeChange(ByVal lOld As Integer, ByVal lNew As Integer)
         Dim i As Integer
@@ -573,13 +571,17 @@ Friend Module EventsSettings
                 With gvarExp(4)
                     .szName = "Simultaneous Masker Minimum Frequency Component (N1)"
                     .szDescription = "Sets the simultaneous masker minimum frequency component."
+                    .Flags = VariableFlags.vfNumeric
                     .szDefault = "16"
+                    .szUnit = ""
                 End With
 
                 With gvarExp(5)
                     .szName = "Simultaneous Masker Maximum Frequency Component (N2)"
                     .szDescription = "Sets the simultaneous masker maximum frequency component (N2))."
+                    .Flags = VariableFlags.vfNumeric
                     .szDefault = "64"
+                    .szUnit = ""
                 End With
 
                 With gvarExp(6)
@@ -1338,12 +1340,24 @@ Friend Module EventsSettings
                 End With
 
                 With gvarExp(8)
+                    .szName = "Harmonics level right"
+                    .szDescription = "Sets the harmonics level for the right ear."
                     Dim lQQ As Integer = VariableFlags.vfNumeric Or VariableFlags.vfMin Or VariableFlags.vfMax Or VariableFlags.vfLinkedMin Or VariableFlags.vfNotForOptimize
                     .Flags = lQQ
+                    .szDefault = "-68;-38"
+                    .dMax = 0
+                    .dMin = -200
+                    .szUnit = "dB FS"
                 End With
 
                 With gvarExp(9)
+                    .szName = "ITD"
+                    .szDescription = "Sets the interaural time difference."
                     .Flags = VariableFlags.vfNumeric Or VariableFlags.vfMin Or VariableFlags.vfMax
+                    .szDefault = "500"
+                    .dMax = 10000
+                    .dMin = 1
+                    .szUnit = "us"
                 End With
 
                 ' Slots 10 to 21 are unused for the ITD types. Each is named "not used" and
